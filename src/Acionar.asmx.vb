@@ -95,10 +95,10 @@ Public Class WebServiceMonitor
 
         Try
             ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & FtpUp.Software & "'")
-            itemRetorno.Login = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
-            itemRetorno.Senha = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
-            itemRetorno.Servidor = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
-            itemRetorno.Link = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
+            itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
+            itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
+            itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
+            itemRetorno.Link = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
             itemRetorno.Versao = ConexaoBD.dt.Rows(0).Item("Versao").ToString
             Return itemRetorno
         Catch ex As Exception
@@ -157,11 +157,11 @@ Public Class WebServiceMonitor
     End Function
 
     <WebMethod()>
-    Public Function ControleXMLs(ByVal ArquivoXML As WsXML) As Boolean
+    Public Function ControleXMLs(ByVal ArquivoXML As Ws_XML) As Boolean
         Try
 
-            If WsXML.SalvarArquivo(ArquivoXML) = True Then
-                Return WsXML.Inserir(ArquivoXML)
+            If Ws_XML.SalvarArquivo(ArquivoXML) = True Then
+                Return Ws_XML.Inserir(ArquivoXML)
             Else
                 Return False
             End If
@@ -329,7 +329,7 @@ Public Class WebServiceMonitor
             If Funcao = "LIST" Then
                 Try
                     ''READ
-                    Dim request As HttpWebRequest = TryCast(WebRequest.Create("https://api.superlogica.net/v2/financeiro/recorrencias?CLIENTES=" & Inf_Licenca.IdSuperLogica), HttpWebRequest)
+                    Dim request As HttpWebRequest = TryCast(WebRequest.Create(ConfigurationManager.AppSettings("SuperLogicaApi") & "v2/financeiro/recorrencias?CLIENTES=" & Inf_Licenca.IdSuperLogica), HttpWebRequest)
                     request.Method = "GET"
                     request.ContentType = "application/json"
                     request.Headers.Add("app_token", "YOUR_APP_TOKEN")
@@ -776,10 +776,10 @@ Public Class WebServiceMonitor
 
         Try
             ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & Software & "'")
-            itemRetorno.Login = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
-            itemRetorno.Senha = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
-            itemRetorno.Servidor = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
-            itemRetorno.Link = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
+            itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
+            itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
+            itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
+            itemRetorno.Link = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
             itemRetorno.Versao = ConexaoBD.dt.Rows(0).Item("Versao").ToString
             Return itemRetorno
         Catch ex As Exception
@@ -801,10 +801,10 @@ Public Class WebServiceMonitor
             Dim link_versao = MonitorLiberacaoDb.Links_Versoes.SelectSoftware(Software)
             Log.Salvar(log_Path, "Versao: " & link_versao.Versao & " | Link: " & link_versao.Link, 0)
             If Not String.IsNullOrEmpty(link_versao.LoginFTP) Then
-                itemRetorno.Login = Criptografia.Encrypt(link_versao.LoginFTP)
-                itemRetorno.Senha = Criptografia.Encrypt(link_versao.SenhaFTP)
-                itemRetorno.Servidor = Criptografia.Encrypt(link_versao.ServidorFTP)
-                itemRetorno.Link = Criptografia.Encrypt(link_versao.Link)
+                itemRetorno.Login = Crypto.Encrypt(link_versao.LoginFTP)
+                itemRetorno.Senha = Crypto.Encrypt(link_versao.SenhaFTP)
+                itemRetorno.Servidor = Crypto.Encrypt(link_versao.ServidorFTP)
+                itemRetorno.Link = Crypto.Encrypt(link_versao.Link)
                 itemRetorno.Versao = link_versao.Versao
             End If
 
@@ -838,10 +838,10 @@ Public Class WebServiceMonitor
 
         Try
             ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & Software & "'")
-            itemRetorno.Login = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
-            itemRetorno.Senha = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
-            itemRetorno.Servidor = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
-            itemRetorno.Link = Criptografia.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
+            itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
+            itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
+            itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
+            itemRetorno.Link = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("Link").ToString)
             itemRetorno.Versao = ConexaoBD.dt.Rows(0).Item("Versao").ToString
             Return itemRetorno
         Catch ex As Exception
@@ -894,9 +894,9 @@ Public Class WebServiceMonitor
     Public Function ControleCertificado(ByVal CNPJ As String, ByVal Arquivo As String, ByVal Validade As String)
         Try
             If CertificadoNovo(CNPJ) = True Then
-                ConexaoBD.EnviarSQL("Insert Into Certificados (CNPJ, Arquivo, Validade) VALUES ('" & CNPJ & "','" & Criptografia.Decrypt(Arquivo) & "','" & Validade & "')")
+                ConexaoBD.EnviarSQL("Insert Into Certificados (CNPJ, Arquivo, Validade) VALUES ('" & CNPJ & "','" & Crypto.Decrypt(Arquivo) & "','" & Validade & "')")
             Else
-                ConexaoBD.EnviarSQL("Update Certificados Set Arquivo = '" & Criptografia.Decrypt(Arquivo) & "', Validade = '" & Validade & "' WHERE CNPJ = '" & CNPJ & "' and '" & Validade & "' >= Validade")
+                ConexaoBD.EnviarSQL("Update Certificados Set Arquivo = '" & Crypto.Decrypt(Arquivo) & "', Validade = '" & Validade & "' WHERE CNPJ = '" & CNPJ & "' and '" & Validade & "' >= Validade")
             End If
         Catch ex As Exception
             My.Computer.FileSystem.WriteAllText("D:\WSMonitor\Log_Certificado.txt", Environment.NewLine & Date.Now & " CertificadoDigital - " & ex.Message, True)
@@ -935,7 +935,7 @@ Public Class WebServiceMonitor
                 Dim lista_txt As New List(Of String)
 
                 ''READ
-                Dim request As HttpWebRequest = TryCast(WebRequest.Create("https://api.superlogica.net/v2/financeiro/inadimplencia"), HttpWebRequest)
+                Dim request As HttpWebRequest = TryCast(WebRequest.Create(ConfigurationManager.AppSettings("SuperLogicaApi") & "v2/financeiro/inadimplencia"), HttpWebRequest)
                 request.Method = "GET"
                 request.ContentType = "application/json"
                 request.Headers.Add("app_token", "YOUR_APP_TOKEN")

@@ -14,7 +14,7 @@ Module ConexaoBD
     Public dt As New DataTable
     Public _retornoSQL As String
     Public Function StringConexao() As String
-        Return "Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003"
+        Return ConfigurationManager.ConnectionStrings("MonitorLiberacao").ConnectionString
     End Function
 
 #Region "Funções Complementares"
@@ -48,7 +48,7 @@ Module ConexaoBD
             Dim Conexao As New SqlConnection
             Dim Comando As New SqlCommand
 
-            Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+            Conexao = New SqlConnection(StringConexao)
             Comando.Connection = Conexao
 
             Conexao.Open()
@@ -73,7 +73,7 @@ Module ConexaoBD
                 Conexao = New SqlConnection
                 Comando = New SqlCommand
 
-                Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+                Conexao = New SqlConnection(StringConexao)
                 Comando.Connection = Conexao
 
                 Conexao.Open()
@@ -99,7 +99,7 @@ Module ConexaoBD
                     Conexao = New SqlConnection
                     Comando = New SqlCommand
 
-                    Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+                    Conexao = New SqlConnection(StringConexao)
                     Comando.Connection = Conexao
 
                     Conexao.Open()
@@ -131,7 +131,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Conexao.Open()
@@ -152,7 +152,7 @@ Module ConexaoBD
             Conexao = New SqlConnection
             Comando = New SqlCommand
 
-            Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+            Conexao = New SqlConnection(StringConexao)
             Comando.Connection = Conexao
 
             Conexao.Open()
@@ -190,7 +190,7 @@ Module ConexaoBD
         Dim Comando As New SqlCommand
 
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
 
@@ -225,7 +225,7 @@ Module ConexaoBD
         Dim Comando As New SqlCommand
 
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
 
@@ -262,7 +262,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If arquivo.Funcao = WSMonitor.FuncaoArquivo.Consultar Then
@@ -333,7 +333,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If empresaUp.Funcao = WSMonitor.FuncaoEmpresa.Listar Then
@@ -478,7 +478,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If licencaUp.Funcao = WSMonitor.FuncaoLicenca.Historico Then
@@ -550,7 +550,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If licencaUp.Funcao = WSMonitor.FuncaoLicenca.Listar Then
@@ -659,7 +659,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = @Software"
@@ -671,10 +671,10 @@ Module ConexaoBD
             dr.Read()
 
             If dr.HasRows Then
-                obj.Login = Criptografia.Encrypt(CStr(dr("LoginFTP")))
-                obj.Senha = Criptografia.Encrypt(CStr(dr("SenhaFTP")))
-                obj.Servidor = Criptografia.Encrypt(CStr(dr("ServidorFTP")))
-                obj.Link = Criptografia.Encrypt(CStr(dr("Link")))
+                obj.Login = Crypto.Encrypt(CStr(dr("LoginFTP")))
+                obj.Senha = Crypto.Encrypt(CStr(dr("SenhaFTP")))
+                obj.Servidor = Crypto.Encrypt(CStr(dr("ServidorFTP")))
+                obj.Link = Crypto.Encrypt(CStr(dr("Link")))
                 obj.Versao = CStr(dr("Versao"))
             End If
 
@@ -693,7 +693,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "Select * From Usuarios WHERE Nome = @Nome"
@@ -725,7 +725,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT * FROM Empresas WHERE [CNPJ] = @CNPJ"
@@ -777,7 +777,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "UPDATE Empresas SET VersaoCliente = @VersaoCliente, UltimoEnvio = @UltimoEnvio WHERE [CNPJ] = @CNPJ"
@@ -807,7 +807,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT * FROM Scripts WHERE Codigo = @Codigo"
@@ -853,7 +853,7 @@ Module ConexaoBD
 
     Public Sub RecebeSQL(ByVal ComandoSQL As String)
         Try
-            Dim StringConexao As String = "Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003"
+            Dim StringConexao As String = ConexaoBD.StringConexao
             Dim comando As String = ComandoSQL
             Dim conexao As New SqlConnection(StringConexao)
             Dim ds As New DataSet
@@ -871,7 +871,7 @@ Module ConexaoBD
     Public Sub EnviarSQL(ByVal ComandoSQL As String)
         Try
             Dim conn As New SqlConnection
-            conn.ConnectionString = "Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003"
+            conn.ConnectionString = StringConexao()
             conn.Open()
 
             Dim cmd As New SqlCommand
@@ -893,7 +893,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If LiberacaoUp.Funcao = WSMonitor.FuncaoLiberacao.Consultar Then
@@ -940,7 +940,7 @@ Module ConexaoBD
         Dim Conexao As New SqlConnection
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=MonitorLiberacao;User ID=<usuario>;Password=<senha>;Data Source=monitor.example,40003")
+        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If veiculoUp.Funcao = WSMonitor.FuncaoVeiculo.Listar Then

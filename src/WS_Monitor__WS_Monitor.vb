@@ -618,4 +618,496 @@ Public Class WsLogin
     Private _usuarioAcesso As String()
 End Class
 
+''' <summary>
+''' Company record exchanged by ControleEmpresa and ControlePacote. lstNFCe and lstPlacasRede start
+''' as empty lists, so a client that sends none can still be read.
+''' </summary>
+Public Class WsEmpresa
+
+    Public Property CNPJ As String
+        Get
+            Return _cnpj
+        End Get
+        Set(ByVal value As String)
+            _cnpj = value
+        End Set
+    End Property
+    Private _cnpj As String
+
+    Public Property CNPJDesformatado As String
+        Get
+            Return _cnpjDesformatado
+        End Get
+        Set(ByVal value As String)
+            _cnpjDesformatado = value
+        End Set
+    End Property
+    Private _cnpjDesformatado As String
+
+    Public Property Razao As String
+        Get
+            Return _razao
+        End Get
+        Set(ByVal value As String)
+            _razao = value
+        End Set
+    End Property
+    Private _razao As String
+
+    Public Property Fantasia As String
+        Get
+            Return _fantasia
+        End Get
+        Set(ByVal value As String)
+            _fantasia = value
+        End Set
+    End Property
+    Private _fantasia As String
+
+    Public Property Telefone As String
+        Get
+            Return _telefone
+        End Get
+        Set(ByVal value As String)
+            _telefone = value
+        End Set
+    End Property
+    Private _telefone As String
+
+    Public Property Email As String
+        Get
+            Return _email
+        End Get
+        Set(ByVal value As String)
+            _email = value
+        End Set
+    End Property
+    Private _email As String
+
+    Public Property EnderecoLogradouro As String
+        Get
+            Return _enderecoLogradouro
+        End Get
+        Set(ByVal value As String)
+            _enderecoLogradouro = value
+        End Set
+    End Property
+    Private _enderecoLogradouro As String
+
+    Public Property EnderecoNumero As String
+        Get
+            Return _enderecoNumero
+        End Get
+        Set(ByVal value As String)
+            _enderecoNumero = value
+        End Set
+    End Property
+    Private _enderecoNumero As String
+
+    Public Property EnderecoCEP As String
+        Get
+            Return _enderecoCEP
+        End Get
+        Set(ByVal value As String)
+            _enderecoCEP = value
+        End Set
+    End Property
+    Private _enderecoCEP As String
+
+    Public Property EnderecoBairro As String
+        Get
+            Return _enderecoBairro
+        End Get
+        Set(ByVal value As String)
+            _enderecoBairro = value
+        End Set
+    End Property
+    Private _enderecoBairro As String
+
+    Public Property EnderecoCidade As String
+        Get
+            Return _enderecoCidade
+        End Get
+        Set(ByVal value As String)
+            _enderecoCidade = value
+        End Set
+    End Property
+    Private _enderecoCidade As String
+
+    Public Property EnderecoUF As String
+        Get
+            Return _enderecoUF
+        End Get
+        Set(ByVal value As String)
+            _enderecoUF = value
+        End Set
+    End Property
+    Private _enderecoUF As String
+
+    Public Property IdSuperLogica As String
+        Get
+            Return _idSuperLogica
+        End Get
+        Set(ByVal value As String)
+            _idSuperLogica = value
+        End Set
+    End Property
+    Private _idSuperLogica As String
+
+    Public Property UltimoEnvio As String
+        Get
+            Return _ultimoEnvio
+        End Get
+        Set(ByVal value As String)
+            _ultimoEnvio = value
+        End Set
+    End Property
+    Private _ultimoEnvio As String
+
+    Public Property MonitorVersao As String
+        Get
+            Return _monitorVersao
+        End Get
+        Set(ByVal value As String)
+            _monitorVersao = value
+        End Set
+    End Property
+    Private _monitorVersao As String
+
+    Public Property LiberacaoDataBloqueio As String
+        Get
+            Return _liberacaoDataBloqueio
+        End Get
+        Set(ByVal value As String)
+            _liberacaoDataBloqueio = value
+        End Set
+    End Property
+    Private _liberacaoDataBloqueio As String
+
+    Public Property LiberacaoDiasBloqueio As Integer
+        Get
+            Return _liberacaoDiasBloqueio
+        End Get
+        Set(ByVal value As Integer)
+            _liberacaoDiasBloqueio = value
+        End Set
+    End Property
+    Private _liberacaoDiasBloqueio As Integer
+
+    Public Property LiberacaoCodigo As String
+        Get
+            Return _liberacaoCodigo
+        End Get
+        Set(ByVal value As String)
+            _liberacaoCodigo = value
+        End Set
+    End Property
+    Private _liberacaoCodigo As String
+
+    Public Property LiberacaoCodigoSL As String
+        Get
+            Return _liberacaoCodigoSL
+        End Get
+        Set(ByVal value As String)
+            _liberacaoCodigoSL = value
+        End Set
+    End Property
+    Private _liberacaoCodigoSL As String
+
+    Public Property Inativo As Boolean
+        Get
+            Return _inativo
+        End Get
+        Set(ByVal value As Boolean)
+            _inativo = value
+        End Set
+    End Property
+    Private _inativo As Boolean
+
+    Public Property TefSite As String
+        Get
+            Return _tefSite
+        End Get
+        Set(ByVal value As String)
+            _tefSite = value
+        End Set
+    End Property
+    Private _tefSite As String
+
+    Public Property TefUsuario As String
+        Get
+            Return _tefUsuario
+        End Get
+        Set(ByVal value As String)
+            _tefUsuario = value
+        End Set
+    End Property
+    Private _tefUsuario As String
+
+    Public Property TefSenha As String
+        Get
+            Return _tefSenha
+        End Get
+        Set(ByVal value As String)
+            _tefSenha = value
+        End Set
+    End Property
+    Private _tefSenha As String
+
+    Public Property DiaVencimento As Integer
+        Get
+            Return _diaVencimento
+        End Get
+        Set(ByVal value As Integer)
+            _diaVencimento = value
+        End Set
+    End Property
+    Private _diaVencimento As Integer
+
+    Public Property softSuperLoja As Boolean
+        Get
+            Return _softSuperLoja
+        End Get
+        Set(ByVal value As Boolean)
+            _softSuperLoja = value
+        End Set
+    End Property
+    Private _softSuperLoja As Boolean
+
+    Public Property softSysPDV As Boolean
+        Get
+            Return _softSysPDV
+        End Get
+        Set(ByVal value As Boolean)
+            _softSysPDV = value
+        End Set
+    End Property
+    Private _softSysPDV As Boolean
+
+    Public Property softTOTVsChef As Boolean
+        Get
+            Return _softTOTVsChef
+        End Get
+        Set(ByVal value As Boolean)
+            _softTOTVsChef = value
+        End Set
+    End Property
+    Private _softTOTVsChef As Boolean
+
+    Public Property softStore As Boolean
+        Get
+            Return _softStore
+        End Get
+        Set(ByVal value As Boolean)
+            _softStore = value
+        End Set
+    End Property
+    Private _softStore As Boolean
+
+    Public Property softTEF As Boolean
+        Get
+            Return _softTEF
+        End Get
+        Set(ByVal value As Boolean)
+            _softTEF = value
+        End Set
+    End Property
+    Private _softTEF As Boolean
+
+    Public Property softOutros As Boolean
+        Get
+            Return _softOutros
+        End Get
+        Set(ByVal value As Boolean)
+            _softOutros = value
+        End Set
+    End Property
+    Private _softOutros As Boolean
+
+    Public Property lstNFCe As List(Of WsNFCe)
+        Get
+            Return _lstNFCe
+        End Get
+        Set(ByVal value As List(Of WsNFCe))
+            _lstNFCe = value
+        End Set
+    End Property
+    Private _lstNFCe As List(Of WsNFCe) = New List(Of WsNFCe)
+
+    Public Property lstPlacasRede As List(Of WsPlacaRede)
+        Get
+            Return _lstPlacasRede
+        End Get
+        Set(ByVal value As List(Of WsPlacaRede))
+            _lstPlacasRede = value
+        End Set
+    End Property
+    Private _lstPlacasRede As List(Of WsPlacaRede) = New List(Of WsPlacaRede)
+
+    Public Property NomeComputador As String
+        Get
+            Return _nomeComputador
+        End Get
+        Set(ByVal value As String)
+            _nomeComputador = value
+        End Set
+    End Property
+    Private _nomeComputador As String
+
+    Public Property EstacaoCodigo As Integer
+        Get
+            Return _estacaoCodigo
+        End Get
+        Set(ByVal value As Integer)
+            _estacaoCodigo = value
+        End Set
+    End Property
+    Private _estacaoCodigo As Integer
+
+    Public Property IndiceINI As String
+        Get
+            Return _indiceINI
+        End Get
+        Set(ByVal value As String)
+            _indiceINI = value
+        End Set
+    End Property
+    Private _indiceINI As String
+
+    Public Property RetornoSQL As String
+        Get
+            Return _retornoSQL
+        End Get
+        Set(ByVal value As String)
+            _retornoSQL = value
+        End Set
+    End Property
+    Private _retornoSQL As String
+
+    Public Property Funcao As FuncaoEmpresa
+        Get
+            Return _funcao
+        End Get
+        Set(ByVal value As FuncaoEmpresa)
+            _funcao = value
+        End Set
+    End Property
+    Private _funcao As FuncaoEmpresa
+
+End Class
+
+''' <summary>
+''' One NFC-e line of a company, as stored in ControleNFCEs.
+''' </summary>
+Public Class WsNFCe
+
+    Public Property CNPJ As String
+        Get
+            Return _cnpj
+        End Get
+        Set(ByVal value As String)
+            _cnpj = value
+        End Set
+    End Property
+    Private _cnpj As String
+
+    Public Property Data As String
+        Get
+            Return _data
+        End Get
+        Set(ByVal value As String)
+            _data = value
+        End Set
+    End Property
+    Private _data As String
+
+    Public Property Orcamento As String
+        Get
+            Return _orcamento
+        End Get
+        Set(ByVal value As String)
+            _orcamento = value
+        End Set
+    End Property
+    Private _orcamento As String
+
+    Public Property Numero As String
+        Get
+            Return _numero
+        End Get
+        Set(ByVal value As String)
+            _numero = value
+        End Set
+    End Property
+    Private _numero As String
+
+    Public Property Serie As String
+        Get
+            Return _serie
+        End Get
+        Set(ByVal value As String)
+            _serie = value
+        End Set
+    End Property
+    Private _serie As String
+
+    Public Property Chave As String
+        Get
+            Return _chave
+        End Get
+        Set(ByVal value As String)
+            _chave = value
+        End Set
+    End Property
+    Private _chave As String
+
+    Public Property Valor As Double
+        Get
+            Return _valor
+        End Get
+        Set(ByVal value As Double)
+            _valor = value
+        End Set
+    End Property
+    Private _valor As Double
+
+    Public Property Situacao As String
+        Get
+            Return _situacao
+        End Get
+        Set(ByVal value As String)
+            _situacao = value
+        End Set
+    End Property
+    Private _situacao As String
+
+    Public Property Status As String
+        Get
+            Return _status
+        End Get
+        Set(ByVal value As String)
+            _status = value
+        End Set
+    End Property
+    Private _status As String
+
+End Class
+
+''' <summary>
+''' Package sent by the monitor client: the company with its version, NFC-e list and network cards.
+''' </summary>
+Public Class WsPacote
+
+    Public Property Empresa As WsEmpresa
+        Get
+            Return _empresa
+        End Get
+        Set(ByVal value As WsEmpresa)
+            _empresa = value
+        End Set
+    End Property
+    Private _empresa As WsEmpresa
+
+End Class
+
 #End Region

@@ -99,11 +99,11 @@ Public Class Ws_FTP
     ''' Reports the outcome as a Boolean instead of throwing: any exception from opening the
     ''' connection or running the reader is logged with the InserirXML prefix and turned into False.
     ''' </summary>
-    Shared Function Inserir(ByVal XML As WsXML) As Boolean
+    Shared Function Inserir(ByVal XML As Ws_XML) As Boolean
         Try
             Dim cnBase As New SqlConnection()
             Dim cmBase As New SqlCommand()
-            cnBase = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=XMLs;User ID=<DB_USER>;Password=<DB_PASSWORD>;Data Source=monitor.example,40003")
+            cnBase = New SqlConnection(ConfigurationManager.ConnectionStrings("XMLs").ConnectionString)
             cmBase.Connection = cnBase
             ' Open sits inside the Try, so an unreachable server or a rejected login ends in
             ' False, not in an exception reaching the caller.

@@ -16,7 +16,7 @@ Public Class Ws_XML
             Dim SQLServerCon As New SqlConnection
             Dim SQLServerCmd As New SqlCommand
             Dim SQLServerRdr As SqlDataReader
-            SQLServerCon = New SqlConnection("Network Library=DBMSSOCN;Initial Catalog=XMLs;User ID=<DB_USER>;Password=<DB_PASSWORD>;Data Source=monitor.example,40003")
+            SQLServerCon = New SqlConnection(ConfigurationManager.ConnectionStrings("XMLs").ConnectionString)
             ' Table names cannot be parameters, so AnoMes is concatenated; doubling "]" keeps it
             ' inside the bracketed name. AnoMes "202401" targets [Mes202401].
             SQLServerCmd.CommandText = "INSERT INTO [XMLs].[dbo].[Mes" & Replace(XML.AnoMes, "]", "]]") & "] (CNPJ, ConteudoArquivo, NomeArquivo, CaminhoArquivo) VALUES (@CNPJ, @ConteudoArquivo, @NomeArquivo, @CaminhoArquivo)"
@@ -38,6 +38,23 @@ Public Class Ws_XML
             Log.Salvar("Funcao InserirXML. Detalhes: " + ex.Message)
 
             Inserir = False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Writes Arquivo as text to a file named NomeArquivo in the site's XMLs folder, created when
+    ''' missing. A failure is logged and returned as False, as in Inserir.
+    ''' </summary>
+    Public Shared Function SalvarArquivo(ByVal XML As Ws_XML) As Boolean
+        Try
+            Dim pasta As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "XMLs")
+            IO.Directory.CreateDirectory(pasta)
+            IO.File.WriteAllText(IO.Path.Combine(pasta, XML.NomeArquivo), XML.Arquivo)
+            SalvarArquivo = True
+        Catch ex As Exception
+            Log.Salvar("Funcao SalvarArquivo. Detalhes: " + ex.Message)
+
+            SalvarArquivo = False
         End Try
     End Function
 

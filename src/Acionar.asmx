@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="Acionar.asmx.vb" Class="WSMonitor.WebServiceMonitor" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="WebServiceVELVILIN.asmx.vb" Class="WSMonitor.WebServiceVELVILIN" %>
