@@ -913,8 +913,9 @@ Public Class WebServiceMonitor
             Dim Conexao As New SqlClient.SqlConnection(StringConexao)
             Conexao.Open()
             Dim DB As New SqlClient.SqlDataAdapter(strSQL, Conexao)
-            DB.Fill(ConexaoBD.dt)
-            Return ConexaoBD.dt
+            Dim Tabela As New DataTable("Consulta")
+            DB.Fill(Tabela)
+            Return Tabela
         Catch ex As Exception
 
         End Try

@@ -852,6 +852,7 @@ Module ConexaoBD
 #Region "Telas Internas Do Terminal"
 
     Public Sub RecebeSQL(ByVal ComandoSQL As String)
+        dt = New DataTable
         Try
             Dim StringConexao As String = ConexaoBD.StringConexao
             Dim comando As String = ComandoSQL
