@@ -1,0 +1,45 @@
+<Collection("Site")>
+Public Class VersaoTests
+
+    Private ReadOnly monitor As New WebServiceMonitor()
+
+    Private Shared Sub Publicar(ByVal software As String, ByVal versao As String)
+        If Consultar("SELECT Codigo FROM Links_Versoes WHERE Software = '" & software & "'").Rows.Count = 0 Then
+            Consultar("INSERT INTO Links_Versoes (Codigo, LoginFTP, SenhaFTP, ServidorFTP, Link, Software, Versao) VALUES ((SELECT COALESCE(MAX(Codigo), 0) + 1 FROM Links_Versoes), 'login-" & software & "', 'senha', 'ftp.exemplo', 'http://exemplo/" & software & "', '" & software & "', '" & versao & "')")
+        End If
+    End Sub
+
+    <Theory>
+    <InlineData("MonitorChef_Cliente", True)>
+    <InlineData("MonitorChef_Mensagem", True)>
+    <InlineData("MonitorSys_Cliente", False)>
+    <InlineData("MonitorSys_Mensagem", False)>
+    <InlineData("LiberadorVELVILIN", False)>
+    <InlineData("MonitorSL_Cliente", True)>
+    <InlineData("VELVILIN_Boletos", False)>
+    Public Sub VerificarVersaoAnswersTheNewerVersionOfEachKnownProgram(ByVal executavel As String, ByVal comLink As Boolean)
+        Publicar(executavel, "5.0")
+        Dim esperada As String = If(comLink, "5.0|http://exemplo/" & executavel, "5.0")
+        Assert.Equal(esperada, monitor.VerificarVersao("4.0", executavel))
+        Assert.Equal(esperada, monitor.VerificarVersao(esperada, executavel))
+    End Sub
+
+    <Fact>
+    Public Sub VerificarVersaoOfAnUnknownProgramAnswersTheVersionSent()
+        Publicar("Desconhecido", "9.9")
+        Assert.Equal("1.0", monitor.VerificarVersao("1.0", "Desconhecido"))
+    End Sub
+
+    <Fact>
+    Public Sub ControleVersaoAtualizacaoAndFTPEncryptTheFtpFields()
+        Publicar("PDV_FTP", "3.3")
+        Dim esperado As String() = {Cifrar("login-PDV_FTP"), Cifrar("senha"), Cifrar("ftp.exemplo"), Cifrar("http://exemplo/PDV_FTP"), "3.3"}
+        For Each ftp As Object In {monitor.ControleVersao(New WsFTP With {.Software = "PDV_FTP"}), monitor.ControleAtualizacao("PDV_FTP"), monitor.ControleFTP("PDV_FTP")}
+            Assert.Equal(esperado, {ftp.Login, ftp.Senha, ftp.Servidor, ftp.Link, ftp.Versao})
+        Next
+        Dim desconhecido As New WsFTP With {.Software = "NaoExiste"}
+        Assert.Same(desconhecido, monitor.ControleVersao(desconhecido))
+        Assert.Null(monitor.ControleFTP("NaoExiste").Login)
+    End Sub
+
+End Class
