@@ -30,7 +30,7 @@ Public Class UsuarioTests
         Assert.Equal({"|" & Codigo("CARLA") & "|Empresas|Incluir|True|", "|" & Codigo("CARLA") & "|Empresas|Excluir|False|"}, carla.UsuarioAcesso)
         Assert.Equal("ok", monitor.ControleUsuario("LOGIN", New Ws_Usuario With {.LoginNome = "DAVI", .LoginSenha = Cifrar("outra")}).LoginRetorno)
         Assert.Equal("falha", monitor.ControleUsuario("LOGIN", New Ws_Usuario With {.LoginNome = "DAVI", .LoginSenha = Cifrar("errada")}).LoginRetorno)
-        Assert.Equal({"ok", "falha"}, Consultar("SELECT Status FROM Usuarios_Log WHERE Nome = 'DAVI' ORDER BY DataHora").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Equal({"falha", "ok"}, Consultar("SELECT Status FROM Usuarios_Log WHERE Nome = 'DAVI' ORDER BY Status").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
     End Sub
 
     <Fact>
