@@ -5,22 +5,22 @@
 Module Log
 
     Public Sub Salvar(ByVal Texto As String)
-        Gravar("Log", Date.Now.ToString("dd/MM/yyyy HH:mm:ss") & " - " & Texto)
+        Gravar("Log", Texto)
     End Sub
 
     Public Sub Salvar2(ByVal Texto As String)
-        Gravar("Log2", Date.Now.ToString("dd/MM/yyyy HH:mm:ss") & " - " & Texto)
+        Gravar("Log2", Texto)
     End Sub
 
     Public Sub Salvar(ByVal Nome As String, ByVal Texto As String, ByVal Nivel As Integer)
-        Gravar(Nome, Date.Now.ToString("dd/MM/yyyy HH:mm:ss") & " - [" & Nivel & "] " & Texto)
+        Gravar(Nome, "[" & Nivel & "] " & Texto)
     End Sub
 
-    Private Sub Gravar(ByVal Nome As String, ByVal Linha As String)
+    Private Sub Gravar(ByVal Nome As String, ByVal Texto As String)
         Try
             Dim pasta As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log")
             IO.Directory.CreateDirectory(pasta)
-            IO.File.AppendAllText(IO.Path.Combine(pasta, Nome & ".txt"), Linha & Environment.NewLine)
+            IO.File.AppendAllText(IO.Path.Combine(pasta, Nome & ".txt"), Date.Now.ToString("dd/MM/yyyy HH:mm:ss") & " - " & Texto & Environment.NewLine)
         Catch ex As Exception
         End Try
     End Sub
