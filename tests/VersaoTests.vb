@@ -42,4 +42,19 @@ Public Class VersaoTests
         Assert.Null(monitor.ControleFTP("NaoExiste").Login)
     End Sub
 
+    <Fact>
+    Public Sub TheTableClassesReturnTheRowTheyWrote()
+        Dim link As MonitorLiberacaoDb.Links_Versoes = New MonitorLiberacaoDb.Links_Versoes With {.LoginFTP = "u", .Link = "http://exemplo/a"}.Insert(300, "TABELA", "1.0")
+        Assert.Equal({"300", "TABELA", "1.0", "u"}, {CStr(link.Codigo), link.Software, link.Versao, link.LoginFTP})
+        link.Link = "http://exemplo/b"
+        Dim atualizado As MonitorLiberacaoDb.Links_Versoes = link.Update(300, "TABELA", "1.1")
+        Assert.Equal({"1.1", "http://exemplo/b"}, {atualizado.Versao, atualizado.Link})
+        Assert.Equal("1.1", atualizado.Delete(300, "TABELA", "1.1").Versao)
+        Assert.Equal(0, Consultar("SELECT Codigo FROM Links_Versoes WHERE Software = 'TABELA'").Rows.Count)
+
+        Consultar("INSERT INTO Empresas_Licencas_Modulos (Codigo, CodigoLicenca, CodigoModulo) VALUES (305, 1, 2)")
+        Dim modulo As MonitorLiberacaoDb.Empresas_Licencas_Modulos = New MonitorLiberacaoDb.Empresas_Licencas_Modulos With {.Codigo = 305, .CodigoLicenca = 1, .CodigoModulo = 3}.UPDATE(309)
+        Assert.Equal({309, 3}, {modulo.Codigo, modulo.CodigoModulo.Value})
+    End Sub
+
 End Class

@@ -68,14 +68,15 @@ Public Class Empresas_Licencas_Modulos
         Try
             cnxFCT.Open()
             Dim dr As SqlDataReader = cmdFCT.ExecuteReader()
-            ' If a row fails partway through, the Catch returns the rows already added. The list
-            ' can be partial rather than empty.
+            ' If a row fails partway through, the Catch logs the error and returns the rows already
+            ' added. The list can be partial rather than empty.
             Do While dr.Read()
                 tab = GetDr(dr)
                 retListaTab.Add(tab)
             Loop
             Return retListaTab
         Catch ex As Exception
+            Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(ex, Newtonsoft.Json.Formatting.Indented), 1)
             Return retListaTab
         Finally
             cnxFCT.Close()
@@ -105,8 +106,8 @@ Public Class Empresas_Licencas_Modulos
             Return retListaTab
         Catch ex As Exception
             ' Writes three separate entries: the server and database name, then the SQL text, then
-            ' the whole exception serialized as JSON. In this class only this lookup logs; the
-            ' other methods return silently.
+            ' the whole exception serialized as JSON. SELECTALL, INSERT and UPDATE log the exception
+            ' alone; SELECT and DELETE return silently.
             Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(New With {cnxFCT.DataSource, cnxFCT.Database}, Newtonsoft.Json.Formatting.Indented), 1)
             Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(New With {cmdFCT.CommandText}, Newtonsoft.Json.Formatting.Indented), 1)
             Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(ex, Newtonsoft.Json.Formatting.Indented), 1)
@@ -141,6 +142,7 @@ Public Class Empresas_Licencas_Modulos
             retTab = GetDr(dr)
             Return retTab
         Catch ex As Exception
+            Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(ex, Newtonsoft.Json.Formatting.Indented), 1)
             Return retTab
         Finally
             cnxFCT.Close()
@@ -157,8 +159,9 @@ Public Class Empresas_Licencas_Modulos
         cmdFCT.Connection = cnxFCT
 
         ' @Codigo, this object's current Codigo, picks the row, and @NovoCodigo is written as its
-        ' key. Example: Codigo 5 with codigoParam 9 turns row 5 into row 9.
-        cmdFCT.CommandText = "UPDATE [Empresas_Licencas_Modulos] SET [Codigo] = @NovoCodigo, [CodigoLicenca] = @CodigoLicenca, [CodigoModulo] = @CodigoModulo WHERE [Codigo] =  @Codigo; Select * From [Empresas_Licencas_Modulos] WHERE [Codigo] =  @Codigo;"
+        ' key, under which the SELECT reads it back. Example: Codigo 5 with codigoParam 9 turns row
+        ' 5 into row 9.
+        cmdFCT.CommandText = "UPDATE [Empresas_Licencas_Modulos] SET [Codigo] = @NovoCodigo, [CodigoLicenca] = @CodigoLicenca, [CodigoModulo] = @CodigoModulo WHERE [Codigo] =  @Codigo; Select * From [Empresas_Licencas_Modulos] WHERE [Codigo] =  @NovoCodigo;"
         cmdFCT.Parameters.AddWithValue("@NovoCodigo", codigoParam)
         cmdFCT.Parameters.AddWithValue("@CodigoLicenca", If(CodigoLicenca, 0))
         cmdFCT.Parameters.AddWithValue("@CodigoModulo", If(CodigoModulo, 0))
@@ -171,6 +174,7 @@ Public Class Empresas_Licencas_Modulos
             retTab = GetDr(dr)
             Return retTab
         Catch ex As Exception
+            Log.Salvar("SQL", "Erro: " & Newtonsoft.Json.JsonConvert.SerializeObject(ex, Newtonsoft.Json.Formatting.Indented), 1)
             Return retTab
         Finally
             cnxFCT.Close()
@@ -186,8 +190,8 @@ Public Class Empresas_Licencas_Modulos
         Dim cmdFCT As New SqlCommand
         cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
-        ' The row removed is picked by this object's Codigo property.
-        cmdFCT.CommandText = "DELETE FROM [Empresas_Licencas_Modulos] WHERE [Codigo] =  @Codigo;"
+        ' The row removed is picked by this object's Codigo property, and OUTPUT returns it.
+        cmdFCT.CommandText = "DELETE FROM [Empresas_Licencas_Modulos] OUTPUT Deleted.[Codigo], Deleted.[CodigoLicenca], Deleted.[CodigoModulo] WHERE [Codigo] =  @Codigo;"
         cmdFCT.Parameters.AddWithValue("@Codigo", Codigo)
 
         Try

@@ -173,7 +173,7 @@ Public Class Links_Versoes
         conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
-        cmd.CommandText = "INSERT INTO [Links_Versoes] ([Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao]) OUTPUT Inserted.[Codigo] Inserted.[Codigo], Inserted.[LoginFTP] Inserted.[LoginFTP], Inserted.[SenhaFTP] Inserted.[SenhaFTP], Inserted.[ServidorFTP] Inserted.[ServidorFTP], Inserted.[Link] Inserted.[Link], Inserted.[Software] Inserted.[Software], Inserted.[Versao]  VALUES (@codigo, @loginFTP, @senhaFTP, @servidorFTP, @link, @software, @versao);"
+        cmd.CommandText = "INSERT INTO [Links_Versoes] ([Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao]) OUTPUT Inserted.[Codigo], Inserted.[LoginFTP], Inserted.[SenhaFTP], Inserted.[ServidorFTP], Inserted.[Link], Inserted.[Software], Inserted.[Versao]  VALUES (@codigo, @loginFTP, @senhaFTP, @servidorFTP, @link, @software, @versao);"
         cmd.Parameters.AddWithValue("@codigo", codigo)
         cmd.Parameters.AddWithValue("@loginFTP", If(Me.LoginFTP, ""))
         cmd.Parameters.AddWithValue("@senhaFTP", If(Me.SenhaFTP, ""))
@@ -222,7 +222,7 @@ Public Class Links_Versoes
         conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
-        cmd.CommandText = "UPDATE [Links_Versoes] SET [Codigo] = @codigo, [LoginFTP] = @loginFTP, [SenhaFTP] = @senhaFTP, [ServidorFTP] = @servidorFTP, [Link] = @link, [Software] = @software, [Versao] = @versao WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
+        cmd.CommandText = "UPDATE [Links_Versoes] SET [Codigo] = @codigo, [LoginFTP] = @loginFTP, [SenhaFTP] = @senhaFTP, [ServidorFTP] = @servidorFTP, [Link] = @link, [Software] = @software, [Versao] = @versao OUTPUT Inserted.[Codigo], Inserted.[LoginFTP], Inserted.[SenhaFTP], Inserted.[ServidorFTP], Inserted.[Link], Inserted.[Software], Inserted.[Versao] WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
         cmd.Parameters.AddWithValue("@codigo", codigo)
         cmd.Parameters.AddWithValue("@loginFTP", If(Me.LoginFTP, ""))
         cmd.Parameters.AddWithValue("@senhaFTP", If(Me.SenhaFTP, ""))
@@ -274,7 +274,7 @@ Public Class Links_Versoes
         conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
-        cmd.CommandText = "DELETE FROM [Links_Versoes] WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
+        cmd.CommandText = "DELETE FROM [Links_Versoes] OUTPUT Deleted.[Codigo], Deleted.[LoginFTP], Deleted.[SenhaFTP], Deleted.[ServidorFTP], Deleted.[Link], Deleted.[Software], Deleted.[Versao] WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
         cmd.Parameters.AddWithValue("@codigoAtual", Me.Codigo)
         cmd.Parameters.AddWithValue("@softwareAtual", If(Me.Software, ""))
         cmd.Parameters.AddWithValue("@versaoAtual", If(Me.Versao, ""))
