@@ -43,13 +43,16 @@ Public Class Ws_XML
 
     ''' <summary>
     ''' Writes Arquivo as text to a file named NomeArquivo in the site's XMLs folder, created when
-    ''' missing. A failure is logged and returned as False, as in Inserir.
+    ''' missing; a name that leads outside that folder is refused. A failure is logged and returned
+    ''' as False, as in Inserir.
     ''' </summary>
     Public Shared Function SalvarArquivo(ByVal XML As Ws_XML) As Boolean
         Try
-            Dim pasta As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "XMLs")
+            Dim pasta As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "XMLs")) & IO.Path.DirectorySeparatorChar
             IO.Directory.CreateDirectory(pasta)
-            IO.File.WriteAllText(IO.Path.Combine(pasta, XML.NomeArquivo), XML.Arquivo)
+            Dim caminho As String = IO.Path.GetFullPath(IO.Path.Combine(pasta, XML.NomeArquivo))
+            If Not caminho.StartsWith(pasta, StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Nome de arquivo inválido.")
+            IO.File.WriteAllText(caminho, XML.Arquivo)
             SalvarArquivo = True
         Catch ex As Exception
             Log.Salvar("Funcao SalvarArquivo. Detalhes: " + ex.Message)

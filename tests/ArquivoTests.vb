@@ -56,6 +56,10 @@ Public Class ArquivoTests
             Assert.Equal({"82000000000182", conteudo, "4126", "C:\XML"}, tabela.Rows.Cast(Of DataRow).Single().ItemArray)
         End Using
 
+        Soap("Acionar.asmx", "ControleXMLs", "<ArquivoXML><AnoMes>202612</AnoMes><Arquivo>nota do site</Arquivo><NomeArquivo>site-nfe.xml</NomeArquivo></ArquivoXML>")
+        Assert.Equal("nota do site", File.ReadAllText(Path.Combine(Servidores.Raiz, "src", "XMLs", "site-nfe.xml")))
+        Assert.Equal("", Baixar("XMLs/site-nfe.xml"))
+
         xml.AnoMes = "190001"
         Assert.False(monitor.ControleXMLs(xml))
         Assert.Contains("Funcao InserirXML. Detalhes: ", File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "Log.txt")))

@@ -48,6 +48,17 @@ Public Module Apoio
     End Function
 
     ''' <summary>
+    ''' Fetches a file of the site through it, or "" when the site refuses it.
+    ''' </summary>
+    Public Function Baixar(ByVal caminho As String) As String
+        Try
+            Return New Net.WebClient().DownloadString("http://127.0.0.1:40080/" & caminho)
+        Catch ex As Net.WebException
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Calls a web method over SOAP through the started site and returns the answer's text.
     ''' </summary>
     Public Function Soap(ByVal servico As String, ByVal metodo As String, ByVal corpo As String) As String
