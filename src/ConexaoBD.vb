@@ -203,6 +203,14 @@ Module ConexaoBD
 
             Do While dr.Read
                 obj.CNPJ = drCorrigir(dr, "CNPJ", Nothing)
+                obj.Data = drCorrigir(dr, "Data", Nothing)
+                obj.Orcamento = drCorrigir(dr, "Orcamento", Nothing)
+                obj.Numero = drCorrigir(dr, "Numero", Nothing)
+                obj.Serie = drCorrigir(dr, "Serie", Nothing)
+                obj.Chave = drCorrigir(dr, "Chave", Nothing)
+                obj.Valor = CDbl(drCorrigir(dr, "Valor", Nothing))
+                obj.Situacao = drCorrigir(dr, "Situacao", Nothing)
+                obj.Status = drCorrigir(dr, "Status", Nothing)
 
                 lst.Add(obj)
                 obj = New WsNFCe
@@ -948,7 +956,7 @@ Module ConexaoBD
             Comando.CommandText = "SELECT *  FROM [Controle_Veiculos]"
         ElseIf veiculoUp.Funcao = WSMonitor.FuncaoVeiculo.Consultar Then
             Comando.CommandText = "SELECT *  FROM [Controle_Veiculos] WHERE Codigo = @Codigo"
-            AdicionarParametro(Comando, "@Codigo", veiculoUp.CodigoVeiculo)
+            AdicionarParametro(Comando, "@Codigo", veiculoUp.Codigo)
         ElseIf veiculoUp.Funcao = WSMonitor.FuncaoVeiculo.Inserir Then
             Comando.CommandText = "INSERT INTO [Controle_Veiculos] ([CodigoVeiculo],[CodigoUsuario],[DataHoraSaida],[KmSaida],[Cidade],[Valor],[DataEvento]) VALUES (@CodigoVeiculo, @CodigoUsuario, @DataHoraSaida, '0', @Cidade, @Valor, @DataEvento)"
             AdicionarParametro(Comando, "@CodigoVeiculo", veiculoUp.CodigoVeiculo)

@@ -38,7 +38,7 @@ Public Class DiversosTests
         Dim saida As WsVeiculo = monitor.ControleVeiculo(New WsVeiculo With {.Funcao = FuncaoVeiculo.Listar}).Single(Function(v) v.Cidade = "ROLANDIA")
         Assert.Equal({"7", "2", "0", "35.5"}, {saida.CodigoVeiculo, saida.CodigoUsuario, saida.KmSaida, CStr(saida.Valor)})
         Assert.Equal(Date.Today, CDate(saida.DataHoraSaida).Date)
-        Assert.Equal("ROLANDIA", monitor.ControleVeiculo(New WsVeiculo With {.Funcao = FuncaoVeiculo.Consultar, .CodigoVeiculo = saida.Codigo}).Single().Cidade)
+        Assert.Equal("ROLANDIA", monitor.ControleVeiculo(New WsVeiculo With {.Funcao = FuncaoVeiculo.Consultar, .Codigo = saida.Codigo, .CodigoVeiculo = "7"}).Single().Cidade)
         monitor.ControleVeiculo(New WsVeiculo With {.Funcao = FuncaoVeiculo.Atualizar, .Codigo = saida.Codigo, .Valor = 40})
         Dim retorno As WsVeiculo = monitor.ControleVeiculo(New WsVeiculo With {.Funcao = FuncaoVeiculo.Listar}).Single(Function(v) v.Codigo = saida.Codigo)
         Assert.Equal({"40", "0"}, {CStr(retorno.Valor), retorno.KmRetorno})

@@ -64,7 +64,8 @@ Public Class EmpresaTests
         Dim lida As WsEmpresa = ws.ControleEmpresa(Empresa("44444444000144", FuncaoEmpresa.Consultar)).Single()
         Assert.Equal("3.1.0", lida.MonitorVersao)
         Assert.NotEqual("", lida.UltimoEnvio)
-        Assert.Equal("44444444000144", lida.lstNFCe.Single().CNPJ)
+        Dim nfce As WsNFCe = lida.lstNFCe.Single()
+        Assert.Equal({"44444444000144", "15", "1", "12.5", "Autorizada"}, {nfce.CNPJ, nfce.Numero, nfce.Serie, CStr(nfce.Valor), nfce.Situacao})
         Assert.Equal({"00-11-22-33-44-55", "66-77-88-99-AA-BB"}, lida.lstPlacasRede.Select(Function(p) p.MAC).OrderBy(Function(m) m).ToArray())
         Assert.Equal("CAIXA1", lida.lstPlacasRede.First().NomeWindows)
     End Sub
