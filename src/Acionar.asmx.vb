@@ -910,12 +910,13 @@ Public Class WebServiceMonitor
             Dim StringConexao As String = ConexaoBD.StringConexao 'Code para estabelecer a conexão com o BD
             Dim strSQL As String = ComandoSQL
 
-            Dim Conexao As New SqlClient.SqlConnection(StringConexao)
-            Conexao.Open()
-            Dim DB As New SqlClient.SqlDataAdapter(strSQL, Conexao)
-            Dim Tabela As New DataTable("Consulta")
-            DB.Fill(Tabela)
-            Return Tabela
+            Using Conexao As New SqlClient.SqlConnection(StringConexao)
+                Conexao.Open()
+                Dim DB As New SqlClient.SqlDataAdapter(strSQL, Conexao)
+                Dim Tabela As New DataTable("Consulta")
+                DB.Fill(Tabela)
+                Return Tabela
+            End Using
         Catch ex As Exception
 
         End Try

@@ -11,8 +11,21 @@ Module ConexaoBD
     End Enum
 
 
-    Public dt As New DataTable
-    Public _retornoSQL As String
+    ' The result table and status of RecebeSQL and EnviarSQL belong to the thread of the request
+    ' that ran them, so requests served at the same time never read each other's rows or status.
+    <ThreadStatic> Private _dt As DataTable
+    <ThreadStatic> Public _retornoSQL As String
+
+    Public Property dt As DataTable
+        Get
+            If _dt Is Nothing Then _dt = New DataTable
+            Return _dt
+        End Get
+        Set(ByVal value As DataTable)
+            _dt = value
+        End Set
+    End Property
+
     Public Function StringConexao() As String
         Return ConfigurationManager.ConnectionStrings("MonitorLiberacao").ConnectionString
     End Function
@@ -864,13 +877,14 @@ Module ConexaoBD
         Try
             Dim StringConexao As String = ConexaoBD.StringConexao
             Dim comando As String = ComandoSQL
-            Dim conexao As New SqlConnection(StringConexao)
-            Dim ds As New DataSet
+            Using conexao As New SqlConnection(StringConexao)
+                Dim ds As New DataSet
 
-            conexao.Open()
-            Dim adaptador As New SqlDataAdapter(comando, conexao)
-            adaptador.Fill(dt)
-            _retornoSQL = "ok"
+                conexao.Open()
+                Dim adaptador As New SqlDataAdapter(comando, conexao)
+                adaptador.Fill(dt)
+                _retornoSQL = "ok"
+            End Using
         Catch ex As Exception
             _retornoSQL = ex.Message
             My.Computer.FileSystem.WriteAllText("C:\Monitor\WebService\WSMonitor\Log_SQL.txt", ex.Message & vbNewLine, True)
@@ -879,16 +893,17 @@ Module ConexaoBD
 
     Public Sub EnviarSQL(ByVal ComandoSQL As String)
         Try
-            Dim conn As New SqlConnection
-            conn.ConnectionString = StringConexao()
-            conn.Open()
+            Using conn As New SqlConnection
+                conn.ConnectionString = StringConexao()
+                conn.Open()
 
-            Dim cmd As New SqlCommand
-            cmd.Connection = conn
-            cmd.CommandText = ComandoSQL
-            cmd.ExecuteNonQuery()
-            conn.Close()
-            _retornoSQL = "ok"
+                Dim cmd As New SqlCommand
+                cmd.Connection = conn
+                cmd.CommandText = ComandoSQL
+                cmd.ExecuteNonQuery()
+                conn.Close()
+                _retornoSQL = "ok"
+            End Using
         Catch ex As Exception
             _retornoSQL = ex.Message
             My.Computer.FileSystem.WriteAllText("C:\Monitor\WebService\WSMonitor\Log_SQL.txt", ex.Message & vbNewLine, True)

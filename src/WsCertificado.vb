@@ -13,8 +13,8 @@ Public Class WsCertificado
 
     Shared Function Carregar(ByVal CNPJ As String) As Ws_Certificado
         Dim retorno As New Ws_Certificado
+        Dim cnBase As New SqlConnection()
         Try
-            Dim cnBase As New SqlConnection()
             Dim cmBase As New SqlCommand()
             cnBase = New SqlConnection(ConexaoBD.StringConexao)
             cmBase.CommandText = "SELECT [CNPJ], [Arquivo], [Validade] FROM [Certificados] WHERE CNPJ = @CNPJ"
@@ -42,6 +42,8 @@ Public Class WsCertificado
             retorno.Arquivo = ""
 
             Return retorno
+        Finally
+            cnBase.Close()
         End Try
     End Function
 

@@ -11,8 +11,8 @@ Public Class Ws_Certificado
 
   Shared Function Carregar(ByVal CNPJ As String) As Ws_Certificado
     Dim retorno As New Ws_Certificado
+    Dim cnBase As New SqlConnection()
     Try
-      Dim cnBase As New SqlConnection()
       Dim cmBase As New SqlCommand()
       cnBase = New SqlConnection(ConexaoBD.StringConexao)
       cmBase.CommandText = "SELECT [CNPJ], [Arquivo], [Validade] FROM [Certificados] WHERE CNPJ = @CNPJ"
@@ -40,6 +40,8 @@ Public Class Ws_Certificado
       retorno.Arquivo = ""
 
       Return retorno
+    Finally
+      cnBase.Close()
     End Try
   End Function
 

@@ -100,10 +100,15 @@ Public Class Ws_FTP
     ''' connection or running the reader is logged with the InserirXML prefix and turned into False.
     ''' </summary>
     Shared Function Inserir(ByVal XML As Ws_XML) As Boolean
+        Dim cnBase As New SqlConnection()
         Try
-            Dim cnBase As New SqlConnection()
             Dim cmBase As New SqlCommand()
             cnBase = New SqlConnection(ConfigurationManager.ConnectionStrings("XMLs").ConnectionString)
+            cmBase.CommandText = "INSERT INTO [XMLs].[dbo].[Mes" & Replace(XML.AnoMes, "]", "]]") & "] (CNPJ, ConteudoArquivo, NomeArquivo, CaminhoArquivo) VALUES (@CNPJ, @ConteudoArquivo, @NomeArquivo, @CaminhoArquivo)"
+            cmBase.Parameters.AddWithValue("@CNPJ", If(XML.CNPJ, ""))
+            cmBase.Parameters.AddWithValue("@ConteudoArquivo", If(XML.Arquivo, ""))
+            cmBase.Parameters.AddWithValue("@NomeArquivo", If(XML.Chave, ""))
+            cmBase.Parameters.AddWithValue("@CaminhoArquivo", If(XML.Caminho, ""))
             cmBase.Connection = cnBase
             ' Open sits inside the Try, so an unreachable server or a rejected login ends in
             ' False, not in an exception reaching the caller.
@@ -117,6 +122,8 @@ Public Class Ws_FTP
         Catch ex As Exception
             Log.Salvar(("Funcao InserirXML. Detalhes: " + ex.Message))
             Return False
+        Finally
+            cnBase.Close()
         End Try
     End Function
 

@@ -10,10 +10,10 @@ Public Class Ws_XML
     ''' existing for AnoMes, is logged and returned as False instead of thrown.
     ''' </summary>
     Public Shared Function Inserir(ByVal XML As Ws_XML) As Boolean
+        Dim SQLServerCon As New SqlConnection
         Try
 
 
-            Dim SQLServerCon As New SqlConnection
             Dim SQLServerCmd As New SqlCommand
             Dim SQLServerRdr As SqlDataReader
             SQLServerCon = New SqlConnection(ConfigurationManager.ConnectionStrings("XMLs").ConnectionString)
@@ -38,6 +38,8 @@ Public Class Ws_XML
             Log.Salvar("Funcao InserirXML. Detalhes: " + ex.Message)
 
             Inserir = False
+        Finally
+            SQLServerCon.Close()
         End Try
     End Function
 

@@ -49,11 +49,13 @@ Public Class ArquivoTests
         Dim xml As New Ws_XML With {.CNPJ = "82000000000182", .AnoMes = "202612", .Arquivo = conteudo, .Chave = "4126", .NomeArquivo = "4126-nfe.xml", .Caminho = "C:\XML"}
         Assert.True(monitor.ControleXMLs(xml))
         Assert.Equal(conteudo, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "XMLs", "4126-nfe.xml")))
+        Assert.True(Ws_FTP.Inserir(xml))
         Using conexao As New SqlClient.SqlConnection(Configuration.ConfigurationManager.ConnectionStrings("XMLs").ConnectionString)
             conexao.Open()
             Dim tabela As New DataTable
             tabela.Load(New SqlClient.SqlCommand("SELECT CNPJ, ConteudoArquivo, NomeArquivo, CaminhoArquivo FROM [XMLs].[dbo].[Mes202612]", conexao).ExecuteReader())
-            Assert.Equal({"82000000000182", conteudo, "4126", "C:\XML"}, tabela.Rows.Cast(Of DataRow).Single().ItemArray)
+            Assert.Equal(2, tabela.Rows.Count)
+            Assert.All(tabela.Rows.Cast(Of DataRow), Sub(linha) Assert.Equal({"82000000000182", conteudo, "4126", "C:\XML"}, linha.ItemArray))
         End Using
 
         Soap("Acionar.asmx", "ControleXMLs", "<ArquivoXML><AnoMes>202612</AnoMes><Arquivo>nota do site</Arquivo><NomeArquivo>site-nfe.xml</NomeArquivo></ArquivoXML>")

@@ -43,6 +43,16 @@ Public Class VersaoTests
     End Sub
 
     <Fact>
+    Public Sub RequestsServedAtTheSameTimeEachReadTheirOwnRows()
+        Publicar("PDV_PARALELO_A", "1.1")
+        Publicar("PDV_PARALELO_B", "2.2")
+        Dim ler = Function(software As String) Threading.Tasks.Task.Run(Function() Enumerable.Range(0, 40).Select(Function(i) New WebServiceMonitor().ControleFTP(software).Versao).ToList())
+        Dim a = ler("PDV_PARALELO_A"), b = ler("PDV_PARALELO_B")
+        Assert.All(a.Result, Sub(versao) Assert.Equal("1.1", versao))
+        Assert.All(b.Result, Sub(versao) Assert.Equal("2.2", versao))
+    End Sub
+
+    <Fact>
     Public Sub TheTableClassesReturnTheRowTheyWrote()
         Dim link As MonitorLiberacaoDb.Links_Versoes = New MonitorLiberacaoDb.Links_Versoes With {.LoginFTP = "u", .Link = "http://exemplo/a"}.Insert(300, "TABELA", "1.0")
         Assert.Equal({"300", "TABELA", "1.0", "u"}, {CStr(link.Codigo), link.Software, link.Versao, link.LoginFTP})
