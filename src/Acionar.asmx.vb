@@ -94,7 +94,7 @@ Public Class WebServiceMonitor
         Dim itemRetorno As New WsFTP
 
         Try
-            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & FtpUp.Software & "'")
+            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = @Software", Parametro("@Software", FtpUp.Software))
             itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
             itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
             itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
@@ -193,17 +193,17 @@ Public Class WebServiceMonitor
     Public Function ControleCliente(Funcao As String, Inf_Cliente As Ws_Empresa) As Ws_Empresa
         Try
             If Funcao = "INSERT" Then
-                ConexaoBD.EnviarSQL("INSERT INTO [Empresas] ([CNPJ],[Razao],[Fantasia],[Software],[Inclusao],[InclusaoUsuario],[Selecao],[Cidade],[UF],[Telefone],[Email],[CNPJ_Revenda],[Endereco],[Numero],[CEP],[Bairro],[IdSuperLogica], [Inativo], [TefSite], [TefUsuario], [TefSenha], [TefSolucao], [softSuperLoja], [softSysPDV], [softTOTVsChef], [softStore], [softTEF], [softOutros]) VALUES ('" & Inf_Cliente.CNPJ & "', '" & Inf_Cliente.Razao & "','" & Inf_Cliente.Fantasia & "', '" & Inf_Cliente.Software & "', '" & Date.Now & "', '" & Inf_Cliente.Usuario & "','0', '" & Inf_Cliente.Cidade & "','" & Inf_Cliente.UF & "','" & Inf_Cliente.Telefone & "','" & Inf_Cliente.Email & "','" & Inf_Cliente.Revenda & "', '" & Inf_Cliente.Endereco & "','" & Inf_Cliente.Numero & "','" & Inf_Cliente.CEP & "','" & Inf_Cliente.Bairro & "','" & Inf_Cliente.IdSuperLogica & "','0','" & Inf_Cliente.TefSite & "','" & Inf_Cliente.TefUsuario & "','" & Inf_Cliente.TefSenha & "', '" & Inf_Cliente.TefSolucao & "', '" & Inf_Cliente.softSuperLoja & "', '" & Inf_Cliente.softSysPDV & "', '" & Inf_Cliente.softTOTVsChef & "', '" & Inf_Cliente.softStore & "', '" & Inf_Cliente.softTEF & "', '" & Inf_Cliente.softOutros & "')")
+                ConexaoBD.EnviarSQL("INSERT INTO [Empresas] ([CNPJ],[Razao],[Fantasia],[Software],[Inclusao],[InclusaoUsuario],[Selecao],[Cidade],[UF],[Telefone],[Email],[CNPJ_Revenda],[Endereco],[Numero],[CEP],[Bairro],[IdSuperLogica], [Inativo], [TefSite], [TefUsuario], [TefSenha], [TefSolucao], [softSuperLoja], [softSysPDV], [softTOTVsChef], [softStore], [softTEF], [softOutros]) VALUES (@CNPJ, @Razao, @Fantasia, @Software, @Inclusao, @InclusaoUsuario, '0', @Cidade, @UF, @Telefone, @Email, @CNPJ_Revenda, @Endereco, @Numero, @CEP, @Bairro, @IdSuperLogica, '0', @TefSite, @TefUsuario, @TefSenha, @TefSolucao, @softSuperLoja, @softSysPDV, @softTOTVsChef, @softStore, @softTEF, @softOutros)", Parametro("@CNPJ", Inf_Cliente.CNPJ), Parametro("@Razao", Inf_Cliente.Razao), Parametro("@Fantasia", Inf_Cliente.Fantasia), Parametro("@Software", Inf_Cliente.Software), Parametro("@Inclusao", Date.Now), Parametro("@InclusaoUsuario", Inf_Cliente.Usuario), Parametro("@Cidade", Inf_Cliente.Cidade), Parametro("@UF", Inf_Cliente.UF), Parametro("@Telefone", Inf_Cliente.Telefone), Parametro("@Email", Inf_Cliente.Email), Parametro("@CNPJ_Revenda", Inf_Cliente.Revenda), Parametro("@Endereco", Inf_Cliente.Endereco), Parametro("@Numero", Inf_Cliente.Numero), Parametro("@CEP", Inf_Cliente.CEP), Parametro("@Bairro", Inf_Cliente.Bairro), Parametro("@IdSuperLogica", Inf_Cliente.IdSuperLogica), Parametro("@TefSite", Inf_Cliente.TefSite), Parametro("@TefUsuario", Inf_Cliente.TefUsuario), Parametro("@TefSenha", Inf_Cliente.TefSenha), Parametro("@TefSolucao", Inf_Cliente.TefSolucao), Parametro("@softSuperLoja", Inf_Cliente.softSuperLoja), Parametro("@softSysPDV", Inf_Cliente.softSysPDV), Parametro("@softTOTVsChef", Inf_Cliente.softTOTVsChef), Parametro("@softStore", Inf_Cliente.softStore), Parametro("@softTEF", Inf_Cliente.softTEF), Parametro("@softOutros", Inf_Cliente.softOutros))
                 Inf_Cliente.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Cliente
             ElseIf Funcao = "UPDATE" Then
-                ConexaoBD.EnviarSQL("UPDATE [Empresas] SET [Razao] = '" & Inf_Cliente.Razao & "' ,[Fantasia] = '" & Inf_Cliente.Fantasia & "',[Software] = '" & Inf_Cliente.Software & "', [Cidade] = '" & Inf_Cliente.Cidade & "',[UF] = '" & Inf_Cliente.UF & "',[Telefone] = '" & Inf_Cliente.Telefone & "',[Email] = '" & Inf_Cliente.Email & "',[Certificado] = '" & Inf_Cliente.ValidadeCertificado & "',[CNPJ_Revenda] = '" & Inf_Cliente.Revenda & "',[Endereco] = '" & Inf_Cliente.Endereco & "',[Numero] = '" & Inf_Cliente.Numero & "',[CEP] = '" & Inf_Cliente.CEP & "',[Bairro] = '" & Inf_Cliente.Bairro & "',[IdSuperLogica] = '" & Inf_Cliente.IdSuperLogica & "', [TefSite] = '" & Inf_Cliente.TefSite & "', [TefUsuario] = '" & Inf_Cliente.TefUsuario & "', [TefSenha] = '" & Inf_Cliente.TefSenha & "', [TefSolucao] = '" & Inf_Cliente.TefSolucao & "', [SoftSuperLoja] = '" & Inf_Cliente.softSuperLoja & "', [SoftSysPDV] = '" & Inf_Cliente.softSysPDV & "', [SoftTOTVsChef] = '" & Inf_Cliente.softTOTVsChef & "', [SoftStore] = '" & Inf_Cliente.softStore & "', [SoftTEF] = '" & Inf_Cliente.softTEF & "', [SoftOutros] = '" & Inf_Cliente.softOutros & "', [UltimoEnvio] = '" & Date.Now & "'  WHERE CNPJ = '" & Inf_Cliente.CNPJ & "'")
+                ConexaoBD.EnviarSQL("UPDATE [Empresas] SET [Razao] = @Razao ,[Fantasia] = @Fantasia,[Software] = @Software, [Cidade] = @Cidade,[UF] = @UF,[Telefone] = @Telefone,[Email] = @Email,[Certificado] = @Certificado,[CNPJ_Revenda] = @CNPJ_Revenda,[Endereco] = @Endereco,[Numero] = @Numero,[CEP] = @CEP,[Bairro] = @Bairro,[IdSuperLogica] = @IdSuperLogica, [TefSite] = @TefSite, [TefUsuario] = @TefUsuario, [TefSenha] = @TefSenha, [TefSolucao] = @TefSolucao, [SoftSuperLoja] = @softSuperLoja, [SoftSysPDV] = @softSysPDV, [SoftTOTVsChef] = @softTOTVsChef, [SoftStore] = @softStore, [SoftTEF] = @softTEF, [SoftOutros] = @softOutros, [UltimoEnvio] = @UltimoEnvio  WHERE CNPJ = @CNPJ", Parametro("@Razao", Inf_Cliente.Razao), Parametro("@Fantasia", Inf_Cliente.Fantasia), Parametro("@Software", Inf_Cliente.Software), Parametro("@Cidade", Inf_Cliente.Cidade), Parametro("@UF", Inf_Cliente.UF), Parametro("@Telefone", Inf_Cliente.Telefone), Parametro("@Email", Inf_Cliente.Email), Parametro("@Certificado", Inf_Cliente.ValidadeCertificado), Parametro("@CNPJ_Revenda", Inf_Cliente.Revenda), Parametro("@Endereco", Inf_Cliente.Endereco), Parametro("@Numero", Inf_Cliente.Numero), Parametro("@CEP", Inf_Cliente.CEP), Parametro("@Bairro", Inf_Cliente.Bairro), Parametro("@IdSuperLogica", Inf_Cliente.IdSuperLogica), Parametro("@TefSite", Inf_Cliente.TefSite), Parametro("@TefUsuario", Inf_Cliente.TefUsuario), Parametro("@TefSenha", Inf_Cliente.TefSenha), Parametro("@TefSolucao", Inf_Cliente.TefSolucao), Parametro("@softSuperLoja", Inf_Cliente.softSuperLoja), Parametro("@softSysPDV", Inf_Cliente.softSysPDV), Parametro("@softTOTVsChef", Inf_Cliente.softTOTVsChef), Parametro("@softStore", Inf_Cliente.softStore), Parametro("@softTEF", Inf_Cliente.softTEF), Parametro("@softOutros", Inf_Cliente.softOutros), Parametro("@UltimoEnvio", Date.Now), Parametro("@CNPJ", Inf_Cliente.CNPJ))
                 Inf_Cliente.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Cliente
             ElseIf Funcao = "LOAD" Then
                 Try
 
-                    ConexaoBD.RecebeSQL("SELECT * FROM Empresas WHERE [CNPJ] = '" & Inf_Cliente.CNPJ & "'")
+                    ConexaoBD.RecebeSQL("SELECT * FROM Empresas WHERE [CNPJ] = @CNPJ", Parametro("@CNPJ", Inf_Cliente.CNPJ))
                     Inf_Cliente.CNPJ = ConexaoBD.dt.Rows(0).Item("CNPJ").ToString
                     Inf_Cliente.Razao = ConexaoBD.dt.Rows(0).Item("Razao").ToString
                     Inf_Cliente.Software = ConexaoBD.dt.Rows(0).Item("Software").ToString
@@ -242,7 +242,7 @@ Public Class WebServiceMonitor
                     Return Inf_Cliente
                 End Try
             ElseIf Funcao = "DELETE" Then
-                ConexaoBD.EnviarSQL("UPDATE [Empresas] SET [Inativo] = 1 WHERE CNPJ = '" & Inf_Cliente.CNPJ & "'")
+                ConexaoBD.EnviarSQL("UPDATE [Empresas] SET [Inativo] = 1 WHERE CNPJ = @CNPJ", Parametro("@CNPJ", Inf_Cliente.CNPJ))
                 Inf_Cliente.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Cliente
             ElseIf Funcao = "CERTIFICADO" Then
@@ -258,16 +258,16 @@ Public Class WebServiceMonitor
     Public Function ControleUsuario(Funcao As String, Inf_Usuario As Ws_Usuario) As Ws_Usuario
         Try
             If Funcao = "INSERT" Then
-                ConexaoBD.EnviarSQL("INSERT INTO Usuarios (Nome, Senha, CNPJ) VALUES ('" & Inf_Usuario.Nome & "','" & Inf_Usuario.Senha & "','" & Inf_Usuario.Revenda & "')")
+                ConexaoBD.EnviarSQL("INSERT INTO Usuarios (Nome, Senha, CNPJ) VALUES (@Nome, @Senha, @CNPJ)", Parametro("@Nome", Inf_Usuario.Nome), Parametro("@Senha", Inf_Usuario.Senha), Parametro("@CNPJ", Inf_Usuario.Revenda))
                 Inf_Usuario.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Usuario
             ElseIf Funcao = "UPDATE" Then
                 If Inf_Usuario.Senha <> "VAZIO" Then
                     My.Computer.FileSystem.WriteAllText("D:\WSMonitor\Log_Acessos.txt", "UPDATE Usuarios SET Senha = '***', CNPJ = '" & Inf_Usuario.Revenda & "', Nome = '" & Inf_Usuario.Nome & "' WHERE Codigo = '" & Inf_Usuario.Codigo & "'", True)
-                    ConexaoBD.EnviarSQL("UPDATE Usuarios SET Senha = '" & Inf_Usuario.Senha & "', CNPJ = '" & Inf_Usuario.Revenda & "', Nome = '" & Inf_Usuario.Nome & "' WHERE Codigo = '" & Inf_Usuario.Codigo & "'")
+                    ConexaoBD.EnviarSQL("UPDATE Usuarios SET Senha = @Senha, CNPJ = @CNPJ, Nome = @Nome WHERE Codigo = @Codigo", Parametro("@Senha", Inf_Usuario.Senha), Parametro("@CNPJ", Inf_Usuario.Revenda), Parametro("@Nome", Inf_Usuario.Nome), Parametro("@Codigo", Inf_Usuario.Codigo))
                 Else
                     My.Computer.FileSystem.WriteAllText("D:\WSMonitor\Log_Acessos.txt", "UPDATE Usuarios SET CNPJ = '" & Inf_Usuario.Revenda & "', Nome = '" & Inf_Usuario.Nome & "' WHERE Codigo = '" & Inf_Usuario.Codigo & "'", True)
-                    ConexaoBD.EnviarSQL("UPDATE Usuarios SET CNPJ = '" & Inf_Usuario.Revenda & "', Nome = '" & Inf_Usuario.Nome & "' WHERE Codigo = '" & Inf_Usuario.Codigo & "'")
+                    ConexaoBD.EnviarSQL("UPDATE Usuarios SET CNPJ = @CNPJ, Nome = @Nome WHERE Codigo = @Codigo", Parametro("@CNPJ", Inf_Usuario.Revenda), Parametro("@Nome", Inf_Usuario.Nome), Parametro("@Codigo", Inf_Usuario.Codigo))
                 End If
                 Inf_Usuario.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Usuario
@@ -276,7 +276,7 @@ Public Class WebServiceMonitor
                 Inf_Usuario.RetornoSQL = ConexaoBD._retornoSQL
                 Return Inf_Usuario
             ElseIf Funcao = "LOGIN" Then
-                ConexaoBD.RecebeSQL("Select * From Usuarios WHERE Nome = '" & Inf_Usuario.LoginNome & "'")
+                ConexaoBD.RecebeSQL("Select * From Usuarios WHERE Nome = @Nome", Parametro("@Nome", Inf_Usuario.LoginNome))
                 Inf_Usuario.RetornoSQL = ConexaoBD._retornoSQL
                 Try
                     If Inf_Usuario.LoginNome = ConexaoBD.dt.Rows(0).Item("Nome").ToString And Funcoes.Crypto.Decrypt(Inf_Usuario.LoginSenha) = Funcoes.Crypto.Decrypt(ConexaoBD.dt.Rows(0).Item("Senha").ToString) Then
@@ -297,10 +297,10 @@ Public Class WebServiceMonitor
                         Inf_Usuario.UsuarioAcesso = t.ToArray
                         Inf_Usuario.LoginRetorno = "ok"
 
-                        ConexaoBD.EnviarSQL("INSERT INTO [Usuarios_Log] ([Codigo],[Nome],[Status],[CNPJ],[DataHora]) VALUES ( '" & Inf_Usuario.LoginCodigo & "', '" & Inf_Usuario.LoginNome & "','" & Inf_Usuario.LoginRetorno & "','" & Inf_Usuario.LoginMonitor & "', '" & Date.Now & "')")
+                        ConexaoBD.EnviarSQL("INSERT INTO [Usuarios_Log] ([Codigo],[Nome],[Status],[CNPJ],[DataHora]) VALUES (@Codigo, @Nome, @Status, @CNPJ, @DataHora)", Parametro("@Codigo", Inf_Usuario.LoginCodigo), Parametro("@Nome", Inf_Usuario.LoginNome), Parametro("@Status", Inf_Usuario.LoginRetorno), Parametro("@CNPJ", Inf_Usuario.LoginMonitor), Parametro("@DataHora", Date.Now))
                     Else
                         Inf_Usuario.LoginRetorno = "falha"
-                        ConexaoBD.EnviarSQL("INSERT INTO [Usuarios_Log] ([Codigo],[Nome],[Status],[CNPJ],[DataHora]) VALUES ( '" & Inf_Usuario.LoginCodigo & "', '" & Inf_Usuario.LoginNome & "','" & Inf_Usuario.LoginRetorno & "','" & Inf_Usuario.LoginMonitor & "', '" & Date.Now & "')")
+                        ConexaoBD.EnviarSQL("INSERT INTO [Usuarios_Log] ([Codigo],[Nome],[Status],[CNPJ],[DataHora]) VALUES (@Codigo, @Nome, @Status, @CNPJ, @DataHora)", Parametro("@Codigo", Inf_Usuario.LoginCodigo), Parametro("@Nome", Inf_Usuario.LoginNome), Parametro("@Status", Inf_Usuario.LoginRetorno), Parametro("@CNPJ", Inf_Usuario.LoginMonitor), Parametro("@DataHora", Date.Now))
                     End If
 
                 Catch ex As Exception
@@ -317,7 +317,7 @@ Public Class WebServiceMonitor
                 Return Inf_Usuario
             End If
         Catch ex As Exception
-            Inf_Usuario.RetornoSQL = ConexaoBD._retornoSQL
+            Inf_Usuario.RetornoSQL = ex.Message
             Return Inf_Usuario
         End Try
     End Function
@@ -775,7 +775,7 @@ Public Class WebServiceMonitor
         Dim itemRetorno As New Ws_FTP
 
         Try
-            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & Software & "'")
+            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = @Software", Parametro("@Software", Software))
             itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
             itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
             itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)
@@ -837,7 +837,7 @@ Public Class WebServiceMonitor
         Dim itemRetorno As New Ws_FTP
 
         Try
-            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = '" & Software & "'")
+            ConexaoBD.RecebeSQL("SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = @Software", Parametro("@Software", Software))
             itemRetorno.Login = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("LoginFTP").ToString)
             itemRetorno.Senha = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("SenhaFTP").ToString)
             itemRetorno.Servidor = Crypto.Encrypt(ConexaoBD.dt.Rows(0).Item("ServidorFTP").ToString)

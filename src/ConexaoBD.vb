@@ -45,6 +45,14 @@ Module ConexaoBD
         Comando.Parameters.AddWithValue(Nome, If(Valor, CObj("")))
     End Sub
 
+    ''' <summary>
+    ''' A parameter for RecebeSQL and EnviarSQL. The value goes as the text that concatenating it
+    ''' into the command gave, and Nothing as an empty string.
+    ''' </summary>
+    Public Function Parametro(ByVal Nome As String, ByVal Valor As Object) As SqlParameter
+        Return New SqlParameter(Nome, If(CStr(Valor), ""))
+    End Function
+
     Public Function ConsultarAtualizarEstacao(ByVal empresaUp As WsEmpresa) As Integer
         If empresaUp.NomeComputador <> "" And empresaUp.CNPJ <> "" And empresaUp.lstPlacasRede.Count > 0 Then
             Dim _macs As String = "", _estacaoCodigo As String = "0"
@@ -872,7 +880,7 @@ Module ConexaoBD
 
 #Region "Telas Internas Do Terminal"
 
-    Public Sub RecebeSQL(ByVal ComandoSQL As String)
+    Public Sub RecebeSQL(ByVal ComandoSQL As String, ByVal ParamArray Parametros As SqlParameter())
         dt = New DataTable
         Try
             Dim StringConexao As String = ConexaoBD.StringConexao
@@ -882,6 +890,7 @@ Module ConexaoBD
 
                 conexao.Open()
                 Dim adaptador As New SqlDataAdapter(comando, conexao)
+                adaptador.SelectCommand.Parameters.AddRange(Parametros)
                 adaptador.Fill(dt)
                 _retornoSQL = "ok"
             End Using
@@ -891,7 +900,7 @@ Module ConexaoBD
         End Try
     End Sub
 
-    Public Sub EnviarSQL(ByVal ComandoSQL As String)
+    Public Sub EnviarSQL(ByVal ComandoSQL As String, ByVal ParamArray Parametros As SqlParameter())
         Try
             Using conn As New SqlConnection
                 conn.ConnectionString = StringConexao()
@@ -900,6 +909,7 @@ Module ConexaoBD
                 Dim cmd As New SqlCommand
                 cmd.Connection = conn
                 cmd.CommandText = ComandoSQL
+                cmd.Parameters.AddRange(Parametros)
                 cmd.ExecuteNonQuery()
                 conn.Close()
                 _retornoSQL = "ok"

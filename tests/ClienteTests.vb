@@ -50,15 +50,15 @@ Public Class ClienteTests
         Dim primeiro As Ws_Empresa = Cliente("63000000000163", "Acionar Um")
         primeiro.TefSolucao = Ws_Empresa.SolucaoTEF.SitefWeb : primeiro.softSysPDV = True : primeiro.TefSite = "tef.exemplo"
         Assert.Equal("ok", monitor.ControleCliente("INSERT", primeiro).RetornoSQL)
-        Assert.Equal("ok", monitor.ControleCliente("INSERT", Cliente("63000000000263", "Acionar Dois")).RetornoSQL)
-        Dim alterado As Ws_Empresa = Cliente("63000000000163", "Acionar Alterada")
+        Assert.Equal("ok", monitor.ControleCliente("INSERT", Cliente("63000000000263", "Acionar D'Dois")).RetornoSQL)
+        Dim alterado As Ws_Empresa = Cliente("63000000000163", "Acionar D'Alterada")
         alterado.TefSolucao = Ws_Empresa.SolucaoTEF.PayGoLocal : alterado.softSysPDV = True : alterado.softTEF = True
         Assert.Equal("ok", monitor.ControleCliente("UPDATE", alterado).RetornoSQL)
 
         Dim carregado As Ws_Empresa = monitor.ControleCliente("LOAD", New Ws_Empresa With {.CNPJ = "63000000000163"})
-        Assert.Equal({"ok", "ACIONAR ALTERADA", "PayGoLocal", "True", "True", "False"},
+        Assert.Equal({"ok", "ACIONAR D'ALTERADA", "PayGoLocal", "True", "True", "False"},
                      {carregado.RetornoSQL, carregado.Razao, carregado.TefSolucao.ToString(), CStr(carregado.softSysPDV), CStr(carregado.softTEF), carregado.CertificadoDigital.Retorno})
-        Assert.Equal("ACIONAR DOIS", monitor.ControleCliente("LOAD", New Ws_Empresa With {.CNPJ = "63000000000263"}).Razao)
+        Assert.Equal("ACIONAR D'DOIS", monitor.ControleCliente("LOAD", New Ws_Empresa With {.CNPJ = "63000000000263"}).Razao)
 
         Assert.Equal("ok", monitor.ControleCliente("DELETE", New Ws_Empresa With {.CNPJ = "63000000000263"}).RetornoSQL)
         Assert.Equal("True", Consultar("SELECT Inativo FROM Empresas WHERE CNPJ = '63.000.000/0002-63'").Rows(0)(0).ToString())

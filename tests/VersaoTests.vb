@@ -4,7 +4,8 @@ Public Class VersaoTests
     Private ReadOnly monitor As New WebServiceMonitor()
 
     Private Shared Sub Publicar(ByVal software As String, ByVal versao As String)
-        If Consultar("SELECT Codigo FROM Links_Versoes WHERE Software = '" & software & "'").Rows.Count = 0 Then
+        If Consultar("SELECT Codigo FROM Links_Versoes WHERE Software = '" & software.Replace("'", "''") & "'").Rows.Count = 0 Then
+            software = software.Replace("'", "''")
             Consultar("INSERT INTO Links_Versoes (Codigo, LoginFTP, SenhaFTP, ServidorFTP, Link, Software, Versao) VALUES ((SELECT COALESCE(MAX(Codigo), 0) + 1 FROM Links_Versoes), 'login-" & software & "', 'senha', 'ftp.exemplo', 'http://exemplo/" & software & "', '" & software & "', '" & versao & "')")
         End If
     End Sub
@@ -32,9 +33,9 @@ Public Class VersaoTests
 
     <Fact>
     Public Sub ControleVersaoAtualizacaoAndFTPEncryptTheFtpFields()
-        Publicar("PDV_FTP", "3.3")
-        Dim esperado As String() = {Cifrar("login-PDV_FTP"), Cifrar("senha"), Cifrar("ftp.exemplo"), Cifrar("http://exemplo/PDV_FTP"), "3.3"}
-        For Each ftp As Object In {monitor.ControleVersao(New WsFTP With {.Software = "PDV_FTP"}), monitor.ControleAtualizacao("PDV_FTP"), monitor.ControleFTP("PDV_FTP")}
+        Publicar("PDV D'FTP", "3.3")
+        Dim esperado As String() = {Cifrar("login-PDV D'FTP"), Cifrar("senha"), Cifrar("ftp.exemplo"), Cifrar("http://exemplo/PDV D'FTP"), "3.3"}
+        For Each ftp As Object In {monitor.ControleVersao(New WsFTP With {.Software = "PDV D'FTP"}), monitor.ControleAtualizacao("PDV D'FTP"), monitor.ControleFTP("PDV D'FTP")}
             Assert.Equal(esperado, {ftp.Login, ftp.Senha, ftp.Servidor, ftp.Link, ftp.Versao})
         Next
         Dim desconhecido As New WsFTP With {.Software = "NaoExiste"}
