@@ -37,7 +37,7 @@ Module ConexaoBD
             Return CStr(dr(NomeCampo))
         Else
             If CampoBoolean = False Then Return ""
-            Return CStr("False")
+            Return "False"
         End If
     End Function
 

@@ -27,7 +27,7 @@ Module Funcoes
                 TripleDES.Mode = CipherMode.ECB
                 Dim buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(stringToEncrypt)
                 Return Convert.ToBase64String(TripleDES.CreateEncryptor().TransformFinalBlock(buffer, 0, buffer.Length))
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 Return String.Empty
             End Try
         End Function
@@ -38,7 +38,7 @@ Module Funcoes
                 TripleDES.Mode = CipherMode.ECB
                 Dim buffer As Byte() = Convert.FromBase64String(encryptedString)
                 Return ASCIIEncoding.ASCII.GetString(TripleDES.CreateDecryptor().TransformFinalBlock(buffer, 0, buffer.Length))
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 Return String.Empty
             End Try
         End Function

@@ -50,7 +50,7 @@ Public Class Service1
 
             Return "OK"
         Catch ex As Exception
-            Return ex.Message.ToString
+            Return ex.Message
         End Try
     End Function
 End Class

@@ -31,12 +31,12 @@ Public Class WsCertificado
             retorno.Validade = drBase("Validade")
             retorno.Arquivo = drBase("Arquivo")
 
-            Log.Salvar(("Funcao CertificadoBuscarUnico. Detalhes: " & drBase("Arquivo")))
+            Log.Salvar("Funcao CertificadoBuscarUnico. Detalhes: " & drBase("Arquivo"))
 
             Return retorno
 
         Catch ex As Exception
-            Log.Salvar(("Funcao CertificadoBuscarUnico. Detalhes: " + ex.Message))
+            Log.Salvar("Funcao CertificadoBuscarUnico. Detalhes: " + ex.Message)
             retorno.Retorno = False
             retorno.Validade = "01/01/2000"
             retorno.Arquivo = ""

@@ -29,12 +29,12 @@ Public Class Ws_Certificado
       retorno.Validade = drBase("Validade")
       retorno.Arquivo = drBase("Arquivo")
 
-      Log.Salvar(("Funcao CertificadoBuscarUnico. Detalhes: " & drBase("Arquivo")))
+      Log.Salvar("Funcao CertificadoBuscarUnico. Detalhes: " & drBase("Arquivo"))
 
       Return retorno
 
     Catch ex As Exception
-      Log.Salvar(("Funcao CertificadoBuscarUnico. Detalhes: " + ex.Message))
+      Log.Salvar("Funcao CertificadoBuscarUnico. Detalhes: " + ex.Message)
       retorno.Retorno = False
       retorno.Validade = "01/01/2000"
       retorno.Arquivo = ""

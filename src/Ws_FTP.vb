@@ -120,7 +120,7 @@ Public Class Ws_FTP
             Return True
 
         Catch ex As Exception
-            Log.Salvar(("Funcao InserirXML. Detalhes: " + ex.Message))
+            Log.Salvar("Funcao InserirXML. Detalhes: " + ex.Message)
             Return False
         Finally
             cnBase.Close()
