@@ -576,7 +576,7 @@ Public Class WebServiceMonitor
                 Inf_Licenca.PC = _licenca.PC
                 Inf_Licenca.DataLiberacao = empresa.DataBloqueio
                 Inf_Licenca.ListaModulos = New List(Of LicencaModulo)
-                Dim listModulos = MonitorLiberacaoDb.Empresas_Licencas_Modulos.SelectAllCoodigoLicenca(_licenca.Codigo)
+                Dim listModulos = MonitorLiberacaoDb.Empresas_Licencas_Modulos.SelectAllCodigoLicenca(_licenca.Codigo)
                 If listModulos.Count > 0 Then
                     For Each modulo In listModulos
                         Dim licencaModulo As New LicencaModulo()
@@ -602,7 +602,7 @@ Public Class WebServiceMonitor
         Dim lista As List(Of Ws_Licenca) = New List(Of Ws_Licenca)
 
         Dim licencas = MonitorLiberacaoDb.Empresas_Licencas.SelectAllCNPJ(CNPJ)
-        Dim emrpresa = MonitorLiberacaoDb.Empresas.SelectCNPJ(CNPJ)
+        Dim empresa = MonitorLiberacaoDb.Empresas.SelectCNPJ(CNPJ)
 
         For Each licenca In licencas.FindAll(Function(l) String.IsNullOrEmpty(l.Serial))
             Dim _licenca As Ws_Licenca = New Ws_Licenca()
@@ -611,7 +611,7 @@ Public Class WebServiceMonitor
             _licenca.Descricao = licenca.Descricao
             _licenca.Loja = licenca.Loja
             _licenca.PC = licenca.PC
-            _licenca.Liberacao = emrpresa.CodigoLiberacao
+            _licenca.Liberacao = empresa.CodigoLiberacao
             lista.Add(_licenca)
         Next
         Return lista

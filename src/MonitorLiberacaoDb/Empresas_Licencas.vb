@@ -34,26 +34,26 @@ Namespace MonitorLiberacaoDb
         ''' return every one of them.
         ''' </summary>
         Private Shared Function GetDr(ByVal dr As SqlDataReader) As Empresas_Licencas
-            Dim empresa As New Empresas_Licencas
-            empresa.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString), dr("Codigo"), 0)
-            empresa.CodigoEmpresaLicencaPai = If(Not String.IsNullOrEmpty(dr("CodigoEmpresaLicencaPai").ToString), dr("CodigoEmpresaLicencaPai"), 0)
-            empresa.CNPJ = If(Not String.IsNullOrEmpty(dr("CNPJ").ToString), dr("CNPJ"), "")
+            Dim licenca As New Empresas_Licencas
+            licenca.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString), dr("Codigo"), 0)
+            licenca.CodigoEmpresaLicencaPai = If(Not String.IsNullOrEmpty(dr("CodigoEmpresaLicencaPai").ToString), dr("CodigoEmpresaLicencaPai"), 0)
+            licenca.CNPJ = If(Not String.IsNullOrEmpty(dr("CNPJ").ToString), dr("CNPJ"), "")
             ' A NULL Loja is read as 0. Saving the object through Update then writes 0 instead of
             ' NULL.
-            empresa.Loja = If(Not String.IsNullOrEmpty(dr("Loja").ToString), dr("Loja"), 0)
-            empresa.Cod_Servico = If(Not String.IsNullOrEmpty(dr("Cod_Servico").ToString), dr("Cod_Servico"), "")
-            empresa.Descricao = If(Not String.IsNullOrEmpty(dr("Descricao").ToString), dr("Descricao"), "")
-            empresa.Valor = If(Not String.IsNullOrEmpty(dr("Valor").ToString), dr("Valor"), Nothing)
-            empresa.ValorRevenda = If(Not String.IsNullOrEmpty(dr("ValorRevenda").ToString), dr("ValorRevenda"), Nothing)
-            empresa.Inativa = If(Not String.IsNullOrEmpty(dr("Inativa").ToString), dr("Inativa"), False)
-            empresa.PC = If(Not String.IsNullOrEmpty(dr("PC").ToString), dr("PC"), 0)
-            empresa.Serial = If(Not String.IsNullOrEmpty(dr("Serial").ToString), dr("Serial"), "")
-            empresa.Observacao = If(Not String.IsNullOrEmpty(dr("Observacao").ToString), dr("Observacao"), "")
-            empresa.Temporaria = If(Not String.IsNullOrEmpty(dr("Temporaria").ToString), dr("Temporaria"), False)
-            empresa.Validade = If(Not String.IsNullOrEmpty(dr("Validade").ToString), dr("Validade"), Nothing)
-            empresa.DataHoraAutenticao = If(Not String.IsNullOrEmpty(dr("DataHoraAutenticao").ToString), dr("DataHoraAutenticao"), Nothing)
-            empresa.IdTeamViewer = If(Not String.IsNullOrEmpty(dr("IdTeamViewer").ToString), dr("IdTeamViewer"), "")
-            Return empresa
+            licenca.Loja = If(Not String.IsNullOrEmpty(dr("Loja").ToString), dr("Loja"), 0)
+            licenca.Cod_Servico = If(Not String.IsNullOrEmpty(dr("Cod_Servico").ToString), dr("Cod_Servico"), "")
+            licenca.Descricao = If(Not String.IsNullOrEmpty(dr("Descricao").ToString), dr("Descricao"), "")
+            licenca.Valor = If(Not String.IsNullOrEmpty(dr("Valor").ToString), dr("Valor"), Nothing)
+            licenca.ValorRevenda = If(Not String.IsNullOrEmpty(dr("ValorRevenda").ToString), dr("ValorRevenda"), Nothing)
+            licenca.Inativa = If(Not String.IsNullOrEmpty(dr("Inativa").ToString), dr("Inativa"), False)
+            licenca.PC = If(Not String.IsNullOrEmpty(dr("PC").ToString), dr("PC"), 0)
+            licenca.Serial = If(Not String.IsNullOrEmpty(dr("Serial").ToString), dr("Serial"), "")
+            licenca.Observacao = If(Not String.IsNullOrEmpty(dr("Observacao").ToString), dr("Observacao"), "")
+            licenca.Temporaria = If(Not String.IsNullOrEmpty(dr("Temporaria").ToString), dr("Temporaria"), False)
+            licenca.Validade = If(Not String.IsNullOrEmpty(dr("Validade").ToString), dr("Validade"), Nothing)
+            licenca.DataHoraAutenticao = If(Not String.IsNullOrEmpty(dr("DataHoraAutenticao").ToString), dr("DataHoraAutenticao"), Nothing)
+            licenca.IdTeamViewer = If(Not String.IsNullOrEmpty(dr("IdTeamViewer").ToString), dr("IdTeamViewer"), "")
+            Return licenca
         End Function
 
         ''' <summary>

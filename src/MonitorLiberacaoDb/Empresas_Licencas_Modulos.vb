@@ -85,7 +85,7 @@ Public Class Empresas_Licencas_Modulos
     End Function
 
 
-    Public Shared Function SelectAllCoodigoLicenca(CodigoLicenca As Integer) As List(Of Empresas_Licencas_Modulos)
+    Public Shared Function SelectAllCodigoLicenca(CodigoLicenca As Integer) As List(Of Empresas_Licencas_Modulos)
 
         Dim retListaTab As New List(Of Empresas_Licencas_Modulos)
         Dim tab As New Empresas_Licencas_Modulos()

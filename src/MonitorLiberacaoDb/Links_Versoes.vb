@@ -23,7 +23,7 @@ Public Class Links_Versoes
     ''' </summary>
     Public Shared Function [Select](ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -47,18 +47,18 @@ Public Class Links_Versoes
 
             ' A NULL column reads as DBNull, whose ToString is "". NULL therefore comes back as 0
             ' or "" and cannot be told apart from a stored 0 or empty string.
-            Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-            Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-            Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-            Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-            Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-            Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-            Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+            linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+            linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+            linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+            linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+            linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+            linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+            linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-            Return Links_Versoes
+            Return linkVersao
 
         Catch ex As Exception
-            Return Links_Versoes
+            Return linkVersao
         Finally
             conn.Close()
         End Try
@@ -72,7 +72,7 @@ Public Class Links_Versoes
     ''' </summary>
     Public Shared Function SelectSoftware(ByVal software As String) As Links_Versoes
 
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -89,18 +89,18 @@ Public Class Links_Versoes
             dr = cmd.ExecuteReader()
             dr.Read()
 
-            Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-            Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-            Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-            Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-            Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-            Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-            Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+            linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+            linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+            linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+            linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+            linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+            linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+            linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-            Return Links_Versoes
+            Return linkVersao
 
         Catch ex As Exception
-            Return Links_Versoes
+            Return linkVersao
         Finally
             conn.Close()
         End Try
@@ -115,7 +115,7 @@ Public Class Links_Versoes
     Public Shared Function SelectAll() As List(Of Links_Versoes)
 
         Dim listLinks_Versoes As New List(Of Links_Versoes)
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -134,17 +134,17 @@ Public Class Links_Versoes
 
                 ' A fresh instance per row is required. Reusing one object would fill the list
                 ' with references to the last row read.
-                Links_Versoes = New Links_Versoes()
+                linkVersao = New Links_Versoes()
 
-                Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-                Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-                Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-                Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-                Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-                Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-                Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+                linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+                linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+                linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+                linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+                linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+                linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+                linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-                listLinks_Versoes.Add(Links_Versoes)
+                listLinks_Versoes.Add(linkVersao)
 
             End While
 
@@ -166,7 +166,7 @@ Public Class Links_Versoes
     ''' </summary>
     Public Function Insert(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -189,18 +189,18 @@ Public Class Links_Versoes
             dr = cmd.ExecuteReader()
             dr.Read()
 
-            Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-            Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-            Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-            Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-            Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-            Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-            Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+            linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+            linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+            linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+            linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+            linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+            linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+            linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-            Return Links_Versoes
+            Return linkVersao
 
         Catch ex As Exception
-            Return Links_Versoes
+            Return linkVersao
         Finally
             conn.Close()
         End Try
@@ -215,7 +215,7 @@ Public Class Links_Versoes
     ''' </summary>
     Public Function Update(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -243,18 +243,18 @@ Public Class Links_Versoes
             dr = cmd.ExecuteReader()
             dr.Read()
 
-            Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-            Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-            Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-            Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-            Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-            Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-            Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+            linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+            linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+            linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+            linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+            linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+            linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+            linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-            Return Links_Versoes
+            Return linkVersao
 
         Catch ex As Exception
-            Return Links_Versoes
+            Return linkVersao
         Finally
             conn.Close()
         End Try
@@ -267,7 +267,7 @@ Public Class Links_Versoes
     ''' </summary>
     Public Function Delete(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
-        Dim Links_Versoes As New Links_Versoes()
+        Dim linkVersao As New Links_Versoes()
         Dim conn As New SqlConnection()
         Dim cmd As New SqlCommand()
 
@@ -286,18 +286,18 @@ Public Class Links_Versoes
             dr = cmd.ExecuteReader()
             dr.Read()
 
-            Links_Versoes.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
-            Links_Versoes.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
-            Links_Versoes.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
-            Links_Versoes.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
-            Links_Versoes.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
-            Links_Versoes.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
-            Links_Versoes.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
+            linkVersao.Codigo = If(Not String.IsNullOrEmpty(dr("Codigo").ToString()), CInt(dr("Codigo")), 0)
+            linkVersao.LoginFTP = If(Not String.IsNullOrEmpty(dr("LoginFTP").ToString()), CStr(dr("LoginFTP")), "")
+            linkVersao.SenhaFTP = If(Not String.IsNullOrEmpty(dr("SenhaFTP").ToString()), CStr(dr("SenhaFTP")), "")
+            linkVersao.ServidorFTP = If(Not String.IsNullOrEmpty(dr("ServidorFTP").ToString()), CStr(dr("ServidorFTP")), "")
+            linkVersao.Link = If(Not String.IsNullOrEmpty(dr("Link").ToString()), CStr(dr("Link")), "")
+            linkVersao.Software = If(Not String.IsNullOrEmpty(dr("Software").ToString()), CStr(dr("Software")), "")
+            linkVersao.Versao = If(Not String.IsNullOrEmpty(dr("Versao").ToString()), CStr(dr("Versao")), "")
 
-            Return Links_Versoes
+            Return linkVersao
 
         Catch ex As Exception
-            Return Links_Versoes
+            Return linkVersao
         Finally
             conn.Close()
         End Try
