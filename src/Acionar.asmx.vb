@@ -906,13 +906,9 @@ Public Class WebServiceMonitor
     <WebMethod()>
     Public Function ControleConsultas(ByVal ComandoSQL As String) As DataTable
         Try
-            Dim sDados As New DataSet
-            Dim StringConexao As String = ConexaoBD.StringConexao 'Code para estabelecer a conexão com o BD
-            Dim strSQL As String = ComandoSQL
-
-            Using Conexao As New SqlClient.SqlConnection(StringConexao)
+            Using Conexao As New SqlClient.SqlConnection(ConexaoBD.StringConexao)
                 Conexao.Open()
-                Dim DB As New SqlClient.SqlDataAdapter(strSQL, Conexao)
+                Dim DB As New SqlClient.SqlDataAdapter(ComandoSQL, Conexao)
                 Dim Tabela As New DataTable("Consulta")
                 DB.Fill(Tabela)
                 Return Tabela

@@ -66,10 +66,9 @@ Module ConexaoBD
                 Next
             End If
 
-            Dim Conexao As New SqlConnection
+            Dim Conexao As New SqlConnection(StringConexao)
             Dim Comando As New SqlCommand
 
-            Conexao = New SqlConnection(StringConexao)
             Comando.Connection = Conexao
 
             Conexao.Open()
@@ -91,7 +90,6 @@ Module ConexaoBD
 
             If CDbl(_estacaoCodigo) = 0 Then
 
-                Conexao = New SqlConnection
                 Comando = New SqlCommand
 
                 Conexao = New SqlConnection(StringConexao)
@@ -117,7 +115,6 @@ Module ConexaoBD
 
                 For Each placaRede As WsPlacaRede In empresaUp.lstPlacasRede
 
-                    Conexao = New SqlConnection
                     Comando = New SqlCommand
 
                     Conexao = New SqlConnection(StringConexao)
@@ -129,7 +126,7 @@ Module ConexaoBD
                         AdicionarParametro(Comando, "@CodigoEstacao", _estacaoCodigo)
                         AdicionarParametro(Comando, "@MAC", placaRede.MAC)
                         AdicionarParametro(Comando, "@NomePlaca", placaRede.Descricao)
-                        Dim dr As System.Data.SqlClient.SqlDataReader = Comando.ExecuteReader
+                        Comando.ExecuteReader()
 
                     Catch ex As Exception
                         Log.Salvar("Funcao ConsultarEstacao. Detalhes: " & ex.Message)
@@ -149,10 +146,9 @@ Module ConexaoBD
     End Function
 
     Public Function AtualizarNFCE(ByVal EmpresaUp As WsEmpresa) As Boolean
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Conexao.Open()
@@ -160,7 +156,7 @@ Module ConexaoBD
             Comando.CommandText = "Delete from [ControleNFCEs] WHERE CNPJ = @CNPJ and NomeComputador = @NomeComputador"
             AdicionarParametro(Comando, "@CNPJ", EmpresaUp.CNPJ)
             AdicionarParametro(Comando, "@NomeComputador", EmpresaUp.NomeComputador)
-            Dim dr As System.Data.SqlClient.SqlDataReader = Comando.ExecuteReader
+            Comando.ExecuteReader()
 
         Catch ex As Exception
             Log.Salvar("Funcao AtualizarNFCeDelete. Detalhes: " & ex.Message)
@@ -170,7 +166,6 @@ Module ConexaoBD
 
         For Each NFCe As WsNFCe In EmpresaUp.lstNFCe
 
-            Conexao = New SqlConnection
             Comando = New SqlCommand
 
             Conexao = New SqlConnection(StringConexao)
@@ -189,7 +184,7 @@ Module ConexaoBD
                 AdicionarParametro(Comando, "@Situacao", NFCe.Situacao)
                 AdicionarParametro(Comando, "@Status", NFCe.Status)
                 AdicionarParametro(Comando, "@NomeComputador", EmpresaUp.NomeComputador)
-                Dim dr As System.Data.SqlClient.SqlDataReader = Comando.ExecuteReader
+                Comando.ExecuteReader()
 
             Catch ex As Exception
                 Log.Salvar("Funcao AtualizarNFCEInserir. Detalhes: " & ex.Message)
@@ -207,11 +202,10 @@ Module ConexaoBD
         Dim lst As New List(Of WsNFCe)
         Dim obj As New WsNFCe
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
 
@@ -250,11 +244,10 @@ Module ConexaoBD
         Dim lst As New List(Of WsPlacaRede)
         Dim obj As New WsPlacaRede
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
 
@@ -288,10 +281,9 @@ Module ConexaoBD
         Dim obj As New WsArquivo
 
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If arquivo.Funcao = WSMonitor.FuncaoArquivo.Consultar Then
@@ -359,10 +351,9 @@ Module ConexaoBD
         Dim lst As New List(Of WsEmpresa)
         Dim obj As New WsEmpresa
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If empresaUp.Funcao = WSMonitor.FuncaoEmpresa.Listar Then
@@ -504,10 +495,9 @@ Module ConexaoBD
         Dim lst As New List(Of WsLicenca)
         Dim obj As New WsLicenca
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If licencaUp.Funcao = WSMonitor.FuncaoLicenca.Historico Then
@@ -576,10 +566,9 @@ Module ConexaoBD
         Dim lst As New List(Of WsLicenca)
         Dim obj As New WsLicenca
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If licencaUp.Funcao = WSMonitor.FuncaoLicenca.Listar Then
@@ -685,10 +674,9 @@ Module ConexaoBD
     Public Function ConsultarFTP(ByVal Software As String) As WsFTP
         Dim obj As New WsFTP
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Versao] FROM [Links_Versoes] WHERE Software = @Software"
@@ -719,10 +707,9 @@ Module ConexaoBD
     Public Function ConsultarLogin(ByVal LoginNome As String) As WsLogin
         Dim obj As New WsLogin
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "Select * From Usuarios WHERE Nome = @Nome"
@@ -751,10 +738,9 @@ Module ConexaoBD
     Public Function ConsultarEmpresa(ByVal empresaUp As WsEmpresa) As WsEmpresa
         Dim empresa As New WsEmpresa
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT * FROM Empresas WHERE [CNPJ] = @CNPJ"
@@ -803,10 +789,9 @@ Module ConexaoBD
     End Function
 
     Public Function AtualizarEmpresa(ByVal empresaUp As WsEmpresa) As Boolean
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "UPDATE Empresas SET VersaoCliente = @VersaoCliente, UltimoEnvio = @UltimoEnvio WHERE [CNPJ] = @CNPJ"
@@ -833,10 +818,9 @@ Module ConexaoBD
         Dim script As New WsScript
         Dim linhas As New List(Of String)
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         Comando.CommandText = "SELECT * FROM Scripts WHERE Codigo = @Codigo"
@@ -883,13 +867,9 @@ Module ConexaoBD
     Public Sub RecebeSQL(ByVal ComandoSQL As String, ByVal ParamArray Parametros As SqlParameter())
         dt = New DataTable
         Try
-            Dim StringConexao As String = ConexaoBD.StringConexao
-            Dim comando As String = ComandoSQL
             Using conexao As New SqlConnection(StringConexao)
-                Dim ds As New DataSet
-
                 conexao.Open()
-                Dim adaptador As New SqlDataAdapter(comando, conexao)
+                Dim adaptador As New SqlDataAdapter(ComandoSQL, conexao)
                 adaptador.SelectCommand.Parameters.AddRange(Parametros)
                 adaptador.Fill(dt)
                 _retornoSQL = "ok"
@@ -924,10 +904,9 @@ Module ConexaoBD
         Dim lst As New List(Of WsLiberacao)
         Dim obj As New WsLiberacao
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If LiberacaoUp.Funcao = WSMonitor.FuncaoLiberacao.Consultar Then
@@ -971,10 +950,9 @@ Module ConexaoBD
         Dim lst As New List(Of WsVeiculo)
         Dim obj As New WsVeiculo
 
-        Dim Conexao As New SqlConnection
+        Dim Conexao As New SqlConnection(StringConexao)
         Dim Comando As New SqlCommand
 
-        Conexao = New SqlConnection(StringConexao)
         Comando.Connection = Conexao
 
         If veiculoUp.Funcao = WSMonitor.FuncaoVeiculo.Listar Then

@@ -61,10 +61,9 @@ Public Class Empresas
     ' without an explicit Return.
     SelectCNPJ = New Empresas
 
-    Dim conn As New SqlConnection
+    Dim conn As New SqlConnection(ConexaoBD.StringConexao())
     Dim cmd As New SqlCommand
 
-    conn = New SqlConnection(ConexaoBD.StringConexao())
     cmd.Connection = conn
 
     ' Every column named here is read back by name below. A column missing from this list makes
@@ -155,10 +154,9 @@ Public Class Empresas
 
     Update = New Empresas
 
-    Dim conn As New SqlConnection
+    Dim conn As New SqlConnection(ConexaoBD.StringConexao())
     Dim cmd As New SqlCommand
 
-    conn = New SqlConnection(ConexaoBD.StringConexao())
     cmd.Connection = conn
 
     ' Both statements run as one batch. The UPDATE produces no result set, so the reader's first

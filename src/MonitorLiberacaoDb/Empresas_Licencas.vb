@@ -62,9 +62,8 @@ Namespace MonitorLiberacaoDb
         ''' </summary>
         Public Overloads Shared Function SelectCodigo(ByVal Codigo As Integer) As Empresas_Licencas
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -98,9 +97,8 @@ Namespace MonitorLiberacaoDb
         ''' </summary>
         Public Overloads Shared Function SelectCNPJLojaPC(ByVal CNPJ As String, ByVal Loja As String, ByVal PC As String) As Empresas_Licencas
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -127,9 +125,8 @@ Namespace MonitorLiberacaoDb
 
         Public Overloads Shared Function SelectCNPJLojaSerial(ByVal CNPJ As String, ByVal Loja As String, ByVal Serial As String) As Empresas_Licencas
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -154,9 +151,8 @@ Namespace MonitorLiberacaoDb
 
         Public Overloads Shared Function SelectSerial(ByVal Serial As String) As Empresas_Licencas
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -180,9 +176,8 @@ Namespace MonitorLiberacaoDb
         Public Shared Function SelectAll() As List(Of Empresas_Licencas)
             Dim lista As New List(Of Empresas_Licencas)
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                  "FROM [Empresas_Licencas] ;"
@@ -224,9 +219,8 @@ Namespace MonitorLiberacaoDb
         Public Overloads Shared Function SelectAllCNPJ(ByVal CNPJ As String) As List(Of Empresas_Licencas)
             Dim lista As New List(Of Empresas_Licencas)
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -254,9 +248,8 @@ Namespace MonitorLiberacaoDb
         Public Overloads Shared Function SelectAllCNPJCodigoEmpresaLicencaPai(ByVal CNPJ As String, ByVal CodigoEmpresaLicencaPai As Integer) As List(Of Empresas_Licencas)
             Dim lista As New List(Of Empresas_Licencas)
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -285,9 +278,8 @@ Namespace MonitorLiberacaoDb
         Public Overloads Shared Function SelectAllCNPJLoja(ByVal CNPJ As String, ByVal Loja As Integer) As List(Of Empresas_Licencas)
             Dim lista As New List(Of Empresas_Licencas)
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             cmd.CommandText = "SELECT [Codigo], [CodigoEmpresaLicencaPai], [CNPJ], [Loja], [Cod_Servico], [Descricao], [Valor], [ValorRevenda], [Inativa], [PC], [Serial], [Observacao], [Temporaria], [Validade], [DataHoraAutenticao], [IdTeamViewer] " & _
                 "FROM [Empresas_Licencas] " & _
@@ -313,9 +305,8 @@ Namespace MonitorLiberacaoDb
 
         Public Function Update() As Empresas_Licencas
             Dim item As New Empresas_Licencas
-            Dim cn As New SqlConnection
+            Dim cn As New SqlConnection(ConexaoBD.StringConexao)
             Dim cmd As New SqlCommand
-            cn = New SqlConnection(ConexaoBD.StringConexao)
             cmd.Connection = cn
             ' Valor and ValorRevenda are not in the SET list, so Update leaves them as stored
             ' whatever this instance holds. The batch ends with a SELECT, so the reader opens on

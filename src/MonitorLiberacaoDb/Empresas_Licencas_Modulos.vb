@@ -28,9 +28,8 @@ Public Class Empresas_Licencas_Modulos
     Public Shared Function [SELECT](codigoParam As Integer) As Empresas_Licencas_Modulos
 
         Dim retTab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
         cmdFCT.CommandText = "SELECT [Codigo], [CodigoLicenca], [CodigoModulo] FROM [Empresas_Licencas_Modulos] WHERE [Codigo] = @Codigo;"
         cmdFCT.Parameters.AddWithValue("@Codigo", codigoParam)
@@ -59,9 +58,8 @@ Public Class Empresas_Licencas_Modulos
 
         Dim retListaTab As New List(Of Empresas_Licencas_Modulos)
         Dim tab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
         cmdFCT.CommandText = "Select [Codigo], [CodigoLicenca], [CodigoModulo] FROM [Empresas_Licencas_Modulos] ;"
 
@@ -89,9 +87,8 @@ Public Class Empresas_Licencas_Modulos
 
         Dim retListaTab As New List(Of Empresas_Licencas_Modulos)
         Dim tab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
         cmdFCT.CommandText = "Select [Codigo], [CodigoLicenca], [CodigoModulo] FROM [Empresas_Licencas_Modulos] WHERE [CodigoLicenca] = @CodigoLicenca;"
         cmdFCT.Parameters.AddWithValue("@CodigoLicenca", CodigoLicenca)
@@ -125,9 +122,8 @@ Public Class Empresas_Licencas_Modulos
     Public Function INSERT(codigoParam As Integer) As Empresas_Licencas_Modulos
 
         Dim retTab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
 
         cmdFCT.CommandText = "INSERT INTO [Empresas_Licencas_Modulos] ([Codigo], [CodigoLicenca], [CodigoModulo]) OUTPUT Inserted.[Codigo], Inserted.[CodigoLicenca], Inserted.[CodigoModulo]  VALUES (@Codigo, @CodigoLicenca, @CodigoModulo);"
@@ -153,9 +149,8 @@ Public Class Empresas_Licencas_Modulos
     Public Function UPDATE(codigoParam As Integer) As Empresas_Licencas_Modulos
 
         Dim retTab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
 
         ' @Codigo, this object's current Codigo, picks the row, and @NovoCodigo is written as its
@@ -186,9 +181,8 @@ Public Class Empresas_Licencas_Modulos
     Public Function DELETE(codigoParam As Integer) As Empresas_Licencas_Modulos
 
         Dim retTab As New Empresas_Licencas_Modulos()
-        Dim cnxFCT As New SqlConnection
+        Dim cnxFCT As New SqlConnection(ConexaoBD.StringConexao)
         Dim cmdFCT As New SqlCommand
-        cnxFCT = New SqlConnection(ConexaoBD.StringConexao)
         cmdFCT.Connection = cnxFCT
         ' The row removed is picked by this object's Codigo property, and OUTPUT returns it.
         cmdFCT.CommandText = "DELETE FROM [Empresas_Licencas_Modulos] OUTPUT Deleted.[Codigo], Deleted.[CodigoLicenca], Deleted.[CodigoModulo] WHERE [Codigo] =  @Codigo;"

@@ -24,10 +24,9 @@ Public Class Links_Versoes
     Public Shared Function [Select](ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "SELECT [Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao] FROM [Links_Versoes] WHERE [Codigo] = @codigo AND [Software] = @software AND [Versao] = @versao;"
@@ -73,10 +72,9 @@ Public Class Links_Versoes
     Public Shared Function SelectSoftware(ByVal software As String) As Links_Versoes
 
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "SELECT [Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao] FROM [Links_Versoes] WHERE [Software] = @software;"
@@ -116,10 +114,9 @@ Public Class Links_Versoes
 
         Dim listLinks_Versoes As New List(Of Links_Versoes)
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "SELECT [Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao] FROM [Links_Versoes] ;"
@@ -167,10 +164,9 @@ Public Class Links_Versoes
     Public Function Insert(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "INSERT INTO [Links_Versoes] ([Codigo], [LoginFTP], [SenhaFTP], [ServidorFTP], [Link], [Software], [Versao]) OUTPUT Inserted.[Codigo], Inserted.[LoginFTP], Inserted.[SenhaFTP], Inserted.[ServidorFTP], Inserted.[Link], Inserted.[Software], Inserted.[Versao]  VALUES (@codigo, @loginFTP, @senhaFTP, @servidorFTP, @link, @software, @versao);"
@@ -216,10 +212,9 @@ Public Class Links_Versoes
     Public Function Update(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "UPDATE [Links_Versoes] SET [Codigo] = @codigo, [LoginFTP] = @loginFTP, [SenhaFTP] = @senhaFTP, [ServidorFTP] = @servidorFTP, [Link] = @link, [Software] = @software, [Versao] = @versao OUTPUT Inserted.[Codigo], Inserted.[LoginFTP], Inserted.[SenhaFTP], Inserted.[ServidorFTP], Inserted.[Link], Inserted.[Software], Inserted.[Versao] WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
@@ -268,10 +263,9 @@ Public Class Links_Versoes
     Public Function Delete(ByVal codigo As Integer, ByVal software As String, ByVal versao As String) As Links_Versoes
 
         Dim linkVersao As New Links_Versoes()
-        Dim conn As New SqlConnection()
+        Dim conn As New SqlConnection(ConexaoBD.StringConexao())
         Dim cmd As New SqlCommand()
 
-        conn = New SqlConnection(ConexaoBD.StringConexao())
         cmd.Connection = conn
 
         cmd.CommandText = "DELETE FROM [Links_Versoes] OUTPUT Deleted.[Codigo], Deleted.[LoginFTP], Deleted.[SenhaFTP], Deleted.[ServidorFTP], Deleted.[Link], Deleted.[Software], Deleted.[Versao] WHERE [Codigo] =  @codigoAtual AND [Software] =  @softwareAtual AND [Versao] =  @versaoAtual;"
