@@ -503,7 +503,7 @@ Module ConexaoBD
         If licencaUp.Funcao = WSMonitor.FuncaoLicenca.Historico Then
             Comando.CommandText = "SELECT [CNPJ],[Acao],[Loja],[PC],[Descricao],[Valor],[Inativa],[Serial],[Observacao],[Computador],[Usuario],[DataHora],[Email] FROM  [Empresas_Licencas_Historico] WHERE CNPJ = @CNPJ order by DataHora Desc"
             AdicionarParametro(Comando, "@CNPJ", licencaUp.CNPJ)
-        ElseIf licencaUp.Funcao <> 0 Then
+        ElseIf licencaUp.Funcao <> WSMonitor.FuncaoLicenca.Listar Then
             Comando.CommandText = "INSERT INTO [Empresas_Licencas_Historico] ([CNPJ],[Acao],[Loja],[PC],[Descricao],[Valor],[Inativa],[Serial],[Observacao],[Computador],[Usuario],[DataHora],[Email]) VALUES (@CNPJ, @Acao, @Loja, @PC, @Descricao, @Valor, @Inativa, '', @Observacao, @Computador, @Usuario, @DataHora, 0)"
             AdicionarParametro(Comando, "@CNPJ", licencaUp.CNPJ)
             AdicionarParametro(Comando, "@Acao", licencaUp.Funcao.ToString)
