@@ -286,15 +286,15 @@ Public Class WebServiceMonitor
                         Inf_Usuario.LoginRevenda = ConexaoBD.dt.Rows(0).Item("CNPJ").ToString
                         Inf_Usuario.Administrador = ConexaoBD.dt.Rows(0).Item("Administrador").ToString
                         ConexaoBD.dt.Clear()
-                        Dim t As New List(Of String)
+                        Dim acessos As New List(Of String)
 
                         ConexaoBD.RecebeSQL("SELECT * FROM [Usuarios_Acesso] WHERE CodigoUsuario = '" & Inf_Usuario.LoginCodigo & "'")
 
                         For i As Integer = 0 To ConexaoBD.dt.Rows.Count - 1
-                            t.Add("|" & ConexaoBD.dt.Rows(i).Item("CodigoUsuario").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Tela").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Funcao").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Permissao").ToString & "|")
+                            acessos.Add("|" & ConexaoBD.dt.Rows(i).Item("CodigoUsuario").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Tela").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Funcao").ToString & "|" & ConexaoBD.dt.Rows(i).Item("Permissao").ToString & "|")
 
                         Next
-                        Inf_Usuario.UsuarioAcesso = t.ToArray
+                        Inf_Usuario.UsuarioAcesso = acessos.ToArray
                         Inf_Usuario.LoginRetorno = "ok"
 
                         ConexaoBD.EnviarSQL("INSERT INTO [Usuarios_Log] ([Codigo],[Nome],[Status],[CNPJ],[DataHora]) VALUES (@Codigo, @Nome, @Status, @CNPJ, @DataHora)", Parametro("@Codigo", Inf_Usuario.LoginCodigo), Parametro("@Nome", Inf_Usuario.LoginNome), Parametro("@Status", Inf_Usuario.LoginRetorno), Parametro("@CNPJ", Inf_Usuario.LoginMonitor), Parametro("@DataHora", Date.Now))
@@ -623,11 +623,11 @@ Public Class WebServiceMonitor
             ConexaoBD.EnviarSQL("INSERT INTO [Scripts_Status] ([Cod_Script],[CNPJ],[Status],[Usuario],[DataHora]) VALUES ('" & Inf_Executor.Codigo & "', '" & Inf_Executor.CNPJ & "','" & Inf_Executor.Status & "','" & Inf_Executor.Usuario & "','" & DateTime.Now & "')")
         ElseIf Funcao = "LOAD" Then
             ConexaoBD.RecebeSQL("SELECT Arquivo FROM Scripts WHERE Codigo = " & Inf_Executor.Codigo)
-            Dim t As New List(Of String)
+            Dim linhas As New List(Of String)
             For Each line As String In System.IO.File.ReadAllLines(ConexaoBD.dt.Rows(0).Item("Arquivo").ToString, System.Text.Encoding.Default)
-                t.Add(line)
+                linhas.Add(line)
             Next
-            Inf_Executor.Scripts = t
+            Inf_Executor.Scripts = linhas
             ConexaoBD.dt.Clear()
         End If
         Return Inf_Executor
@@ -908,9 +908,9 @@ Public Class WebServiceMonitor
         Try
             Using Conexao As New SqlClient.SqlConnection(ConexaoBD.StringConexao)
                 Conexao.Open()
-                Dim DB As New SqlClient.SqlDataAdapter(ComandoSQL, Conexao)
+                Dim adaptador As New SqlClient.SqlDataAdapter(ComandoSQL, Conexao)
                 Dim Tabela As New DataTable("Consulta")
-                DB.Fill(Tabela)
+                adaptador.Fill(Tabela)
                 Return Tabela
             End Using
         Catch ex As Exception
